@@ -1,7 +1,7 @@
-Imports MilaLia.Core
-Imports MilaLia.Core.Extensions
-Imports MilaLia.Core.Extensions.Data
-Imports MilaLia.Core.Shared
+Imports GalmelioMais.Core
+Imports GalmelioMais.Core.Extensions
+Imports GalmelioMais.Core.Extensions.Data
+Imports GalmelioMais.Core.Shared
 Imports System.IO
 
 Public Class BuildXmlsLog

@@ -81,7 +81,7 @@ Class DeleteKnownTempFiles
         '*** DotNetZip (Ionic.Zip.dll) LIB leftovers
         '    %temp%\*Extract
 
-        Dim sDrvLetter As String = Path.GetPathRoot(Environment.SystemDirectory)
+        Dim sDrvLetter As String = Path.GetPathRoot(Environment.SystemDirectory & Path.DirectorySeparatorChar)
 
         AddRPT(sDrvLetter)
         AddIonicZipdllTempFolders(sDrvLetter)

@@ -132,14 +132,14 @@ where isnull(SMTP, '') <> ''")
         If (dataServer.Rows.Count = 0) Then Exit Sub
 
 
-        Email.SMTP_Server = dataServer(0).Try("I")
-        Email.SMTP_Login = dataServer(0).Try("II")
-        Email.SMTP_Pass = dataServer(0).Try("III")
+        Email.SMTP_Server = dataServer.Rows(0).Try("I")
+        Email.SMTP_Login = dataServer.Rows(0).Try("II")
+        Email.SMTP_Pass = dataServer.Rows(0).Try("III")
         ' A missing port value gives 0.
-        Email.SMTP_Port = dataServer(0).Try("IV", 0)
+        Email.SMTP_Port = dataServer.Rows(0).Try("IV", 0)
         ' Only the value 1 turns SSL on, and a missing value counts as 1. For example,
         ' AutenticacaoMail = 0 turns SSL off.
-        Email.SMTP_SSL = If(dataServer(0).Try("V", 1) = 1, True, False)
+        Email.SMTP_SSL = If(dataServer.Rows(0).Try("V", 1) = 1, True, False)
 
     End Sub
 

@@ -1,10 +1,10 @@
 Imports AppHelper
-Imports Services.InovarLicensesWS
+Imports Services.GalmelioLicensesWS
 Imports System.ServiceModel
 
-Imports InovarMais.Core.Shared
-Imports InovarMais.Core.Extensions
-Imports InovarMais.Core.Extensions.Collections
+Imports GalmelioMais.Core.Shared
+Imports GalmelioMais.Core.Extensions
+Imports GalmelioMais.Core.Extensions.Collections
 Imports MSSQLCNNSTR = Services.MSSQL.ConnectionString
 
 ''' <summary>

@@ -1,12 +1,12 @@
 Imports System.IO
-Imports InovarMais.Core.Extensions
+Imports GalmelioMais.Core.Extensions
 
 ''' <summary>
 ''' Text logs go under AppPath\Logs, one file per app, with the newest entry at the top.
 ''' </summary>
 Public Class Log
     Public Shared Function GetPath() As String
-        Dim path = C.Config.AppPath() & "Logs\"
+        Dim path = C.Config.AppPath() & "Logs" & IO.Path.DirectorySeparatorChar
         If Not Directory.Exists(path) Then Directory.CreateDirectory(path)
         Return path
     End Function
@@ -34,11 +34,11 @@ Public Class Log
     End Function
 
 
-    Public Shared Sub Write(ex As String, header As String, app As InovarMais.Core.Shared.AppItem)
+    Public Shared Sub Write(ex As String, header As String, app As GalmelioMais.Core.Shared.AppItem)
         Try
             ' AppItem.Any writes to log.txt. Other apps write to their description with spaces
             ' removed, so "A B" becomes AB.txt.
-            Dim file = GetPath() & If(app = InovarMais.Core.Shared.AppItem.Any, "log", Replace(app.GetDescription, " ", "")) & ".txt"
+            Dim file = GetPath() & If(app = GalmelioMais.Core.Shared.AppItem.Any, "log", Replace(app.GetDescription, " ", "")) & ".txt"
             Dim text As String = ""
 
             If IO.File.Exists(file) Then
@@ -60,22 +60,22 @@ Public Class Log
     End Sub
 
     Public Shared Sub Write(ex As String, header As String)
-        Write(ex, header, InovarMais.Core.Shared.AppItem.Any)
+        Write(ex, header, GalmelioMais.Core.Shared.AppItem.Any)
     End Sub
 
     Public Shared Sub Write(ex As String)
-        Write(ex, "", InovarMais.Core.Shared.AppItem.Any)
+        Write(ex, "", GalmelioMais.Core.Shared.AppItem.Any)
     End Sub
 
-    Public Shared Sub Write(ex As Exception, header As String, app As InovarMais.Core.Shared.AppItem)
+    Public Shared Sub Write(ex As Exception, header As String, app As GalmelioMais.Core.Shared.AppItem)
         Write(ExpToString(ex), header, app)
     End Sub
     Public Shared Sub Write(ex As Exception, header As String)
-        Write(ex, header, InovarMais.Core.Shared.AppItem.Any)
+        Write(ex, header, GalmelioMais.Core.Shared.AppItem.Any)
     End Sub
 
     Public Shared Sub Write(ex As Exception)
-        Write(ex, "", InovarMais.Core.Shared.AppItem.Any)
+        Write(ex, "", GalmelioMais.Core.Shared.AppItem.Any)
     End Sub
 
 End Class

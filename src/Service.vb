@@ -1,7 +1,7 @@
-Imports InovarMais.Core.Extensions
-Imports InovarMais.Core.Shared
-Imports InovarMais.Core
-Imports InovarMais.Core.SQL
+Imports GalmelioMais.Core.Extensions
+Imports GalmelioMais.Core.Shared
+Imports GalmelioMais.Core
+Imports GalmelioMais.Core.SQL
 
 ''' <summary>
 ''' Builds the update-schedule option lists and runs the database backups for each app.

@@ -149,7 +149,7 @@ Public Class TaskUtilities
                 ' The task runs from {AppPath}\bin\GalmelioTasks.dll only, though discovery
                 ' searched subfolders too. A failure here, including an unknown application or
                 ' type name, is logged and the next task still runs.
-                Dim myAssembly As Assembly = Assembly.LoadFrom("{0}\bin\{1}".FormatWith(dicPesquisaPath(appItem).AppPath, TaskDLL))
+                Dim myAssembly As Assembly = Assembly.LoadFrom(IO.Path.Combine(dicPesquisaPath(appItem).AppPath, "bin", TaskDLL))
                 Dim task = TryCast(myAssembly.CreateInstance(tarefaNomeCompleto), [Shared].ITaskGalmelio)
                 task.SetupDataConnections(bdList)
                 task.Run()

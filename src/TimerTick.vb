@@ -44,7 +44,7 @@ Public Class TimerTick
         sqlConfig = sqlConfig.Load()
 
         Dim sqlManager As New MSSQL.Backup.Manager
-        Dim backupPath = C.Config.ArchivePath & "BD\"
+        Dim backupPath = C.Config.ArchivePath & "BD" & IO.Path.DirectorySeparatorChar
 
         For Each dbToBackup As BdItem In [Enum].GetValues(GetType(BdItem))
             If Not sqlConfig.CopyDays.ContainsKey(dbToBackup) Then Continue For
@@ -211,7 +211,7 @@ Public Class TimerTick
         Dim d As New Dictionary(Of String, List(Of String))
         '                     AppPath    AvailableMirrors
         _appbypath = New Dictionary(Of String, AppItem)
-        Dim webVersions = Load(Utils.Get_URLXMLVersionsPath())
+        Dim webVersions = Web.Load(Utils.Get_URLXMLVersionsPath())
         If Not CanRead() Then Return d
 
         For Each appInfo As Pathes.ItemPath In New Pathes().LoadAsList(True)
@@ -223,7 +223,7 @@ Public Class TimerTick
             Dim p As New AppHelper.Policy(appInfo.App)
             If Not p.CanBeTransfered Then Continue For
 
-            Dim localVersion As WebItem = Load(appInfo.App)
+            Dim localVersion As WebItem = Web.Load(appInfo.App)
 
             d(appInfo.AppPath) = (From server In C.Config.URLs() Select String.Join("/", {server.URL, appInfo.AppName, localVersion.File})).ToList
             _appbypath(appInfo.AppPath) = appInfo.App
@@ -233,7 +233,7 @@ Public Class TimerTick
     End Function
 
     Private Sub SetCurrentRemoteVersionOnLocalApp(appInfo As Pathes.ItemPath)
-        Dim wI As WebItem = Load(appInfo.App)
+        Dim wI As WebItem = Web.Load(appInfo.App)
 
         Dim p = wI.Assembly.Split(".")
         If p.Count <> 4 Then Exit Sub
@@ -280,9 +280,9 @@ Public Class TimerTick
         Dim successfulApps As New List(Of AppItem)
         For Each item In data
             Dim currApp = _appbypath(item.Key)
-            If updateOnlyIfForced AndAlso Not Load(currApp).UpdateStatus = UpdateType.Forcada Then Continue For
+            If updateOnlyIfForced AndAlso Not Web.Load(currApp).UpdateStatus = UpdateType.Forcada Then Continue For
             downloaded = True
-            Dim tmp As String = C.Config.TmpPath & currApp.GetName() & "\"
+            Dim tmp As String = C.Config.TmpPath & currApp.GetName() & IO.Path.DirectorySeparatorChar
             Dim pcFile = ""
             If Not Directory.Exists(tmp) Then Directory.CreateDirectory(tmp)
             For Each iUrl In item.Value.Where(Function(x) x <> "")
@@ -341,7 +341,7 @@ Public Class TimerTick
         End If
     End Sub
 
-    Private Function CanDownload(app As AppItem, Version As Integer, majorOnlineVersion As Integer) As Boolean
+    Friend Function CanDownload(app As AppItem, Version As Integer, majorOnlineVersion As Integer) As Boolean
         If Not Licence.GetIfAppHasLicence(app) Then
             Return True
         End If

@@ -310,7 +310,7 @@ Public Class Update
 
             ' Without the trim, GetParent of "D:\Sites\App\" would return "D:\Sites\App" itself.
             ' With it, tempDirectory becomes "D:\Sites\_compilation".
-            Dim hostPath As String = appPath.TrimEnd("\")
+            Dim hostPath As String = appPath.TrimEnd(IO.Path.DirectorySeparatorChar)
 
             If IO.File.Exists(IO.Path.Combine(hostPath, "web.config")) = False Then Exit Sub
 
@@ -371,7 +371,7 @@ Public Class Update
 
         Try
 
-            Dim hostPath As String = appPath.TrimEnd("\")
+            Dim hostPath As String = appPath.TrimEnd(IO.Path.DirectorySeparatorChar)
 
             'validar caminhos para setapppool pipeline
             Dim configFilename As String = IO.Path.Combine(hostPath, "web.config")

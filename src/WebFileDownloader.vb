@@ -1,4 +1,4 @@
-Imports MilaLia.Core
+Imports GalmelioMais.Core
 
 Public Class WebFileDownloader
 

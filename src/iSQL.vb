@@ -1,5 +1,5 @@
-Imports InovarMais.Core.Extensions
-Imports InovarMais.Core.Extensions.Data
+Imports GalmelioMais.Core.Extensions
+Imports GalmelioMais.Core.Extensions.Data
 Imports System.Data.SqlClient
 
 ''' <summary>
@@ -12,7 +12,7 @@ Public Class iSQL
             ' A blank query or connection string returns an empty table without touching the
             ' database.
             If cnn.Trim <> "" AndAlso query.Trim <> "" Then
-                Return InovarMais.Core.SQL.Q(cnn, query, InovarMais.Core.SQL.EmptyParam)
+                Return GalmelioMais.Core.SQL.Q(cnn, query, GalmelioMais.Core.SQL.EmptyParam)
             End If
         Catch ex As Exception
             Log.Write(ex, "query:'{0}'".FormatWith(query))
@@ -23,7 +23,7 @@ Public Class iSQL
     Public Shared Sub X(query As String, cnn As String)
         Try
             If query.Trim <> "" AndAlso cnn.Trim <> "" Then
-                InovarMais.Core.SQL.X(cnn, query, 1000, {InovarMais.Core.SQL.EmptyParam})
+                GalmelioMais.Core.SQL.X(cnn, query, 1000, {GalmelioMais.Core.SQL.EmptyParam})
             End If
         Catch ex As Exception
             Log.Write(ex, "query:'{0}'".FormatWith(query))

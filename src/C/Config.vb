@@ -49,7 +49,7 @@ Public Module Config
         If _AppPath = "" Then
             Try
                 Dim entryAssembly As String = Reflection.Assembly.GetEntryAssembly.Location
-                Dim s() As String = Split(entryAssembly, "\")
+                Dim s() As String = Split(entryAssembly, IO.Path.DirectorySeparatorChar)
                 Dim ExeName As String = s(s.Count - 1)
                 ' The result keeps the trailing backslash, e.g. "C:\Svc\Updater.exe" gives
                 ' "C:\Svc\". The paths below concatenate onto it directly.
@@ -66,9 +66,9 @@ Public Module Config
     ''' relative paths.
     ''' </summary>
     Public ReadOnly ConfPath As String = String.Concat(AppPath(), ConfFileName)
-    Public ReadOnly TmpPath As String = String.Concat(AppPath(), "Tmp\")
+    Public ReadOnly TmpPath As String = String.Concat(AppPath(), "Tmp", IO.Path.DirectorySeparatorChar)
     Public ReadOnly StatePath As String = String.Concat(AppPath(), "appstate")
-    Public ReadOnly ArchivePath As String = String.Concat(TmpPath, "Archive\")
+    Public ReadOnly ArchivePath As String = String.Concat(TmpPath, "Archive", IO.Path.DirectorySeparatorChar)
     Public Function HostedByGalmelio() As Boolean
         ' The match ignores case and looks anywhere in the full config path.
         Return ConfPath.ToLower.Contains("\clientes\c")

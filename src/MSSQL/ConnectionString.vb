@@ -43,9 +43,9 @@ Public Class ConnectionString
 
         For Each pathe In New MyXML.Config.Pathes().LoadAsList(True)
 
-            ' The Replace handles an AppPath that already ends in a backslash, e.g. "C:\App\"
-            ' gives "C:\App\Web.config".
-            Dim webCfgPath As String = String.Format("{0}\Web.config", pathe.AppPath).Replace("\\", "\")
+            ' Combine handles an AppPath that already ends in a separator, e.g. "C:\App\" gives
+            ' "C:\App\Web.config".
+            Dim webCfgPath As String = IO.Path.Combine(pathe.AppPath, "Web.config")
             If Not IO.File.Exists(webCfgPath) Then
                 Continue For ' talvez a aplicação tenha sido desinstalada
             End If

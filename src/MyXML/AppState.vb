@@ -1,6 +1,6 @@
-Imports MilaLia.Core
-Imports MilaLia.Core.Shared
-Imports MilaLia.Core.Extensions
+Imports GalmelioMais.Core
+Imports GalmelioMais.Core.Shared
+Imports GalmelioMais.Core.Extensions
 
 Namespace MyXML
     ''' <summary>

@@ -1,7 +1,7 @@
 Imports Services.MyXML
 Imports System.Security.Permissions
-Imports MilaLia.Core
-Imports MilaLia.Core.Helpers.Environemnt
+Imports GalmelioMais.Core
+Imports GalmelioMais.Core.Helpers.Environemnt
 
 Namespace MyXML
 Public Class AppStateHelper

@@ -1,4 +1,4 @@
-Imports MilaLia.Core.Extensions
+Imports GalmelioMais.Core.Extensions
 
 Namespace MyXML
     Friend Class AppState_v01 : Implements IUpdate

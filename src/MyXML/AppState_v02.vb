@@ -1,5 +1,5 @@
-Imports MilaLia.Core
-Imports MilaLia.Core.Extensions
+Imports GalmelioMais.Core
+Imports GalmelioMais.Core.Extensions
 
 Namespace MyXML
     Friend Class AppState_v02 : Implements IUpdate

@@ -1,6 +1,6 @@
-Imports MilaLia.Core
-Imports MilaLia.Core.Extensions
-Imports MilaLia.Core.Shared
+Imports GalmelioMais.Core
+Imports GalmelioMais.Core.Extensions
+Imports GalmelioMais.Core.Shared
 
 Namespace MyXML
     Friend Class AppState_v04 : Implements IUpdate

@@ -1,6 +1,6 @@
 Imports System.IO
 Imports System.Reflection
-Imports MilaLia.Core
+Imports GalmelioMais.Core
 
 Namespace MyXML
 

@@ -1,6 +1,6 @@
 Imports System.IO
 Imports System.Linq
-Imports InovarMais.Core.Shared
+Imports GalmelioMais.Core.Shared
 
 Namespace MyXML
 #Region "CONFIG"

@@ -1,5 +1,5 @@
 Imports System.Xml.Linq
-Imports MilaLia.Core
+Imports GalmelioMais.Core
 
 Namespace MyXML
 

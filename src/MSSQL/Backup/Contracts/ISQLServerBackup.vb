@@ -1,12 +1,12 @@
 Imports Services.MSSQL.DTO.UNC
 Imports Services.MSSQL.DTO.SA
 
-Namespace MSSQL.Backup
+Namespace MSSQL.Backup.Contracts
 ''' <summary>
 ''' The UNC and SA setters each have two overloads: one takes separate values, the other a whole
 ''' Credencial or SQLSA object.
 ''' </summary>
-Public Interface I
+Public Interface ISQLServerBackup
     Function GetBackupPath() As String
     Function GetUNCCredencials() As Credencial
     Function GetUNCPath() As String
