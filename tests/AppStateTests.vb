@@ -1,0 +1,76 @@
+Imports Services.MyXML
+
+''' <summary>
+''' J3: the state file appstate and its timing rules.
+''' </summary>
+Public Class AppStateTests
+    Public Sub New()
+        World.EnterNewFolder()
+    End Sub
+
+    <Fact>
+    Public Sub LogsAreSentEvery30Days()
+        Assert.False(AppStateHelper.CheckIfCanSendLogs())
+        Dim log = New AppState.Log().Load()
+        log.UltimoEnvio = Now.AddDays(-30)
+        log.Save()
+        Assert.True(AppStateHelper.CheckIfCanSendLogs())
+        AppStateHelper.SendedLogs()
+        Assert.False(AppStateHelper.CheckIfCanSendLogs())
+        Assert.Equal(Now.Date, New AppState.Log().Load().UltimoEnvio.Date)
+    End Sub
+
+    <Fact>
+    Public Sub LicenceWarningOnceADayAndBackupsEvery30Days()
+        Assert.True(AppStateHelper.CheckIfCanSendWarningLicence())
+        AppStateHelper.UpdateLastLicenceWarning()
+        Assert.False(AppStateHelper.CheckIfCanSendWarningLicence())
+
+        Assert.False(AppStateHelper.CheckIfCanWorkOnBackups())
+        Dim app = New AppState.App().Load()
+        app.BackupManagerWorked = Now.AddDays(-31)
+        app.Save()
+        Assert.True(AppStateHelper.CheckIfCanWorkOnBackups())
+        AppStateHelper.BackupManagerWorked()
+        Assert.False(AppStateHelper.CheckIfCanWorkOnBackups())
+    End Sub
+
+    <Fact>
+    Public Sub BeforeUpdateRunsOnceForEachNewerVersion()
+        Assert.True(AppStateHelper.CheckIfCanRunBeforeUpdate("1.0.0.1"))
+        AppStateHelper.BeforeUpdateRunned("1.0.0.1")
+        Assert.False(AppStateHelper.CheckIfCanRunBeforeUpdate("1.0.0.1"))
+        Assert.True(AppStateHelper.CheckIfCanRunBeforeUpdate("1.0.0.2"))
+        Assert.False(AppStateHelper.CheckIfCanRunBeforeUpdate("v2"))
+    End Sub
+
+    <Fact>
+    Public Sub SqlCopyIsDueByIntervalAtTheCopyHour()
+        Dim sql = New Config.SQLServer().Load()
+        sql.CopyHour = Now.Hour
+        sql.Save()
+        ' Contabilidade: every 15 days; its last copy, yesterday.
+        Assert.False(AppStateHelper.CheckIfCanMakeSQLBak(BdItem.Contabilidade, False))
+        Dim last = New AppState.SQLLastBAK().Load()
+        last.LastCopy(BdItem.Contabilidade) = Now.AddDays(-15)
+        last.Save()
+        Assert.True(AppStateHelper.CheckIfCanMakeSQLBak(BdItem.Contabilidade, False))
+        ' Interval 0: only when an app has a new version.
+        Assert.False(AppStateHelper.CheckIfCanMakeSQLBak(BdItem.Imagens, False))
+        Assert.True(AppStateHelper.CheckIfCanMakeSQLBak(BdItem.Imagens, True))
+
+        sql.CopyHour = (Now.Hour + 1) Mod 24
+        sql.Save()
+        Assert.False(AppStateHelper.CheckIfCanMakeSQLBak(BdItem.Contabilidade, False))
+    End Sub
+
+    <Fact>
+    Public Sub LocalTasksRememberWhenTheyRan()
+        Dim tasks As New AppState.LocalTasks()
+        Assert.False(tasks.TaskAsRunned("t1"))
+        tasks.SetLastRunned("t1", New Date(2026, 3, 4, 5, 6, 7))
+        Assert.Equal(New Date(2026, 3, 4, 5, 6, 7), tasks.GetLastRunned("t1"))
+        Assert.True(tasks.TaskAsRunned("t1"))
+        Assert.Equal("6", XDocument.Load("appstate").Root.Element("Version").Value)
+    End Sub
+End Class

@@ -1,0 +1,156 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Threading
+
+''' <summary>
+''' The machine the tests run on, made once for the whole run: a working folder (the library keeps its
+''' files in the current folder), an update server (HTTP on 127.0.0.1) serving WebRoot and named in
+''' root_urls.dat, an SMTP listener on 127.0.0.1 whose messages land in Mails, and a folder that
+''' stands for the SQL Server, whose address the e-mail database gives to the library.
+''' </summary>
+Friend Module World
+    Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "services-tests-" & Guid.NewGuid().ToString("N"))
+    Public ReadOnly WebRoot As String = Path.Combine(Root, "web")
+    Public ReadOnly SqlServer As String = Path.Combine(Root, "sqlserver")
+    Public ReadOnly Mails As New List(Of String)
+    Public ReadOnly Requests As New List(Of String)
+    Public ServerUrl As String
+    Public SmtpPort As Integer
+
+    Sub New()
+        Directory.CreateDirectory(WebRoot)
+        Directory.CreateDirectory(SqlServer)
+        Environment.CurrentDirectory = Root
+        StartWebServer()
+        StartSmtpListener()
+        File.WriteAllText("root_urls.dat", ServerUrl)
+        C.Config.URLs()
+        Database("emaildata", "create table D_Configuracao (SMTP text, LoginSMTP text, PasswSMTP text, PortaSMTP int, SMTPEnableSSL int)",
+                 "insert into D_Configuracao values ('127.0.0.1', 'updater@school.example', '', " & SmtpPort & ", 0)")
+        GalmelioMais.Core.SQL.SetConnectionString(BdItem.EmailData, ConnectionString("emaildata"))
+    End Sub
+
+    ''' <summary>
+    ''' Back in the world's folder, with fresh settings and state files.
+    ''' </summary>
+    Public Sub Enter()
+        Environment.CurrentDirectory = Root
+        For Each f In {"configs.xml", "appstate", "schedule.dat", "taskurls.dat"}
+            File.Delete(f)
+        Next
+        If Directory.Exists("Logs") Then Directory.Delete("Logs", True)
+        SyncLock Mails
+            Mails.Clear()
+        End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' A new empty folder below the world's, made the current folder.
+    ''' </summary>
+    Public Function EnterNewFolder() As String
+        Dim folder = Path.Combine(Root, Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Environment.CurrentDirectory = folder
+        Return folder
+    End Function
+
+    Public Function ConnectionString(database As String) As String
+        Return "Data Source=" & SqlServer & ";Database=" & database & ";User Id=sa;Password=x;"
+    End Function
+
+    ''' <summary>
+    ''' A database of the SQL Server stand-in, made anew with these statements.
+    ''' </summary>
+    Public Sub Database(name As String, ParamArray statements() As String)
+        Dim file = Path.Combine(SqlServer, name & ".db")
+        IO.File.WriteAllBytes(file, {})
+        Using connection As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & file)
+            connection.Open()
+            For Each statement In statements
+                Using command = connection.CreateCommand()
+                    command.CommandText = statement
+                    command.ExecuteNonQuery()
+                End Using
+            Next
+        End Using
+    End Sub
+
+    Public Function MailsSent() As List(Of String)
+        SyncLock Mails
+            Return Mails.ToList()
+        End SyncLock
+    End Function
+
+    Private Sub StartWebServer()
+        Dim port = FreePort()
+        ServerUrl = "http://127.0.0.1:" & port & "/"
+        Dim listener As New HttpListener()
+        listener.Prefixes.Add(ServerUrl)
+        listener.Start()
+        Dim thread As New Thread(
+            Sub()
+                While True
+                    Dim context = listener.GetContext()
+                    SyncLock Requests
+                        Requests.Add(context.Request.HttpMethod & " " & context.Request.Url.AbsolutePath)
+                    End SyncLock
+                    Dim file = Path.Combine(WebRoot, Uri.UnescapeDataString(context.Request.Url.AbsolutePath.TrimStart("/"c)))
+                    If IO.File.Exists(file) Then
+                        Dim body = IO.File.ReadAllBytes(file)
+                        context.Response.ContentLength64 = body.Length
+                        If context.Request.HttpMethod <> "HEAD" Then context.Response.OutputStream.Write(body, 0, body.Length)
+                    Else
+                        context.Response.StatusCode = 404
+                    End If
+                    context.Response.Close()
+                End While
+            End Sub) With {.IsBackground = True}
+        thread.Start()
+    End Sub
+
+    Private Sub StartSmtpListener()
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        SmtpPort = CType(listener.LocalEndpoint, IPEndPoint).Port
+        Dim thread As New Thread(
+            Sub()
+                While True
+                    Using client = listener.AcceptTcpClient(), stream = client.GetStream(),
+                          reader As New StreamReader(stream), writer As New StreamWriter(stream) With {.AutoFlush = True, .NewLine = vbCrLf}
+                        writer.WriteLine("220 localhost SMTP")
+                        Dim message As New Text.StringBuilder
+                        Dim line = reader.ReadLine()
+                        While line IsNot Nothing
+                            If line.ToUpperInvariant() = "DATA" Then
+                                writer.WriteLine("354 go on")
+                                line = reader.ReadLine()
+                                While line <> "."
+                                    message.AppendLine(line)
+                                    line = reader.ReadLine()
+                                End While
+                                SyncLock Mails
+                                    Mails.Add(message.ToString())
+                                End SyncLock
+                                writer.WriteLine("250 queued")
+                            ElseIf line.ToUpperInvariant() = "QUIT" Then
+                                writer.WriteLine("221 bye")
+                                Exit While
+                            Else
+                                writer.WriteLine("250 ok")
+                            End If
+                            line = reader.ReadLine()
+                        End While
+                    End Using
+                End While
+            End Sub) With {.IsBackground = True}
+        thread.Start()
+    End Sub
+
+    Private Function FreePort() As Integer
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Return port
+    End Function
+End Module
