@@ -6,12 +6,16 @@ Imports System.Threading
 ''' The machine the tests run on, made once for the whole run: a working folder (the library keeps its
 ''' files in the current folder), an update server (HTTP on 127.0.0.1) serving WebRoot and named in
 ''' root_urls.dat, an SMTP listener on 127.0.0.1 whose messages land in Mails, and a folder that
-''' stands for the SQL Server, whose address the e-mail database gives to the library.
+''' stands for the SQL Server. An installed app, InovarProfissional in Apps/main, names its databases
+''' in its Web.config, which the library reads once for the whole run; the e-mail database gives the
+''' SMTP listener's address. Apps that the library maps to no database (-1) read the "escola" one.
 ''' </summary>
 Friend Module World
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "services-tests-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly WebRoot As String = Path.Combine(Root, "web")
     Public ReadOnly SqlServer As String = Path.Combine(Root, "sqlserver")
+    Public ReadOnly MainApp As String = Path.Combine(Root, "apps", "main")
+    Public ReadOnly Databases As String() = {"inovarprofissional", "inovarmaisfinance", "cadernetaalunoinovar", "syncgeneric", "emaildata"}
     Public ReadOnly Mails As New List(Of String)
     Public ReadOnly Requests As New List(Of String)
     Public ServerUrl As String
@@ -25,9 +29,30 @@ Friend Module World
         StartSmtpListener()
         File.WriteAllText("root_urls.dat", ServerUrl)
         C.Config.URLs()
+        For Each name In Databases
+            Database(name)
+        Next
         Database("emaildata", "create table D_Configuracao (SMTP text, LoginSMTP text, PasswSMTP text, PortaSMTP int, SMTPEnableSSL int)",
                  "insert into D_Configuracao values ('127.0.0.1', 'updater@school.example', '', " & SmtpPort & ", 0)")
-        GalmelioMais.Core.SQL.SetConnectionString(BdItem.EmailData, ConnectionString("emaildata"))
+        Database("escola")
+        GalmelioMais.Core.SQL.SetConnectionString(CType(-1, BdItem), ConnectionStringOf("escola"))
+
+        Directory.CreateDirectory(MainApp)
+        Dim config = <configuration><connectionStrings><%= From name In Databases Select <add name=<%= name %> connectionString=<%= ConnectionStringOf(name) %>/> %></connectionStrings></configuration>
+        config.Save(Path.Combine(MainApp, "Web.config"))
+        InstallApp(AppItem.InovarProfissional, MainApp)
+        MSSQL.ConnectionString.GetToBdItem()
+    End Sub
+
+    ''' <summary>
+    ''' Lists the app's folder in the current folder's configs.xml.
+    ''' </summary>
+    Public Sub InstallApp(app As AppItem, folder As String)
+        Dim configPath = "configs.xml"
+        Dim builds As New MyXML.Config.Pathes()
+        Dim doc = XDocument.Load(configPath)
+        doc.Root.Element("Pathes").Elements().First(Function(e) e.@value = CInt(app).ToString()).Value = folder
+        doc.Save(configPath)
     End Sub
 
     ''' <summary>
@@ -45,16 +70,24 @@ Friend Module World
     End Sub
 
     ''' <summary>
+    ''' A new empty folder below the world's.
+    ''' </summary>
+    Public Function NewFolder() As String
+        Dim folder = Path.Combine(Root, Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Return folder
+    End Function
+
+    ''' <summary>
     ''' A new empty folder below the world's, made the current folder.
     ''' </summary>
     Public Function EnterNewFolder() As String
-        Dim folder = Path.Combine(Root, Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
+        Dim folder = NewFolder()
         Environment.CurrentDirectory = folder
         Return folder
     End Function
 
-    Public Function ConnectionString(database As String) As String
+    Public Function ConnectionStringOf(database As String) As String
         Return "Data Source=" & SqlServer & ";Database=" & database & ";User Id=sa;Password=x;"
     End Function
 
@@ -125,11 +158,11 @@ Friend Module World
                                 writer.WriteLine("354 go on")
                                 line = reader.ReadLine()
                                 While line <> "."
-                                    message.AppendLine(line)
+                                    message.Append(line).Append(vbCrLf)
                                     line = reader.ReadLine()
                                 End While
                                 SyncLock Mails
-                                    Mails.Add(message.ToString())
+                                    Mails.Add(Decoded(message.ToString()))
                                 End SyncLock
                                 writer.WriteLine("250 queued")
                             ElseIf line.ToUpperInvariant() = "QUIT" Then
@@ -145,6 +178,15 @@ Friend Module World
             End Sub) With {.IsBackground = True}
         thread.Start()
     End Sub
+
+    ''' <summary>
+    ''' The message with its body decoded from base 64, as SmtpClient sends non-ASCII text.
+    ''' </summary>
+    Private Function Decoded(message As String) As String
+        Dim body = message.IndexOf(vbCrLf & vbCrLf)
+        If body < 0 OrElse Not message.Contains("Content-Transfer-Encoding: base64") Then Return message
+        Return message.Substring(0, body + 4) & Text.Encoding.UTF8.GetString(Convert.FromBase64String(message.Substring(body).Trim()))
+    End Function
 
     Private Function FreePort() As Integer
         Dim probe As New TcpListener(IPAddress.Loopback, 0)

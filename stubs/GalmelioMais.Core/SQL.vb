@@ -110,6 +110,7 @@ Namespace GalmelioMais.Core
             Dim result As New DataTable()
 
             If Regex.IsMatch(query, "\bxp_instance_regread\b.*'BackupDirectory'", RegexOptions.IgnoreCase) Then
+                IO.Directory.CreateDirectory(BackupFolder(server))
                 result.Columns.Add("Value")
                 result.Columns.Add("Data")
                 result.Rows.Add("BackupDirectory", BackupFolder(server))
@@ -136,7 +137,14 @@ Namespace GalmelioMais.Core
                         command.Parameters.Add(New SqliteParameter(p.ParameterName, If(p.Value, DBNull.Value)))
                     Next
                     Using reader = command.ExecuteReader()
-                        result.Load(reader)
+                        For i = 0 To reader.FieldCount - 1
+                            result.Columns.Add(reader.GetName(i), GetType(Object))
+                        Next
+                        While reader.Read()
+                            Dim values(reader.FieldCount - 1) As Object
+                            reader.GetValues(values)
+                            result.Rows.Add(values)
+                        End While
                     End Using
                     If transaction IsNot Nothing Then transaction.Commit()
                 End Using
