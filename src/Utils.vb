@@ -76,7 +76,7 @@ Public Class Utils
                     ' Only the root's contents are pushed. Each sub-folder is passed to
                     ' Directory.Delete as a whole, and its contents are never checked against
                     ' toIgnore.
-                    IO.Directory.Delete(Current)
+                    IO.Directory.Delete(Current, True)
                 Catch ex As System.Transactions.TransactionException
                     ' Only TransactionException is wrapped with the path. Other exceptions
                     ' propagate unchanged.

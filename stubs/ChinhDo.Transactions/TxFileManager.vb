@@ -49,6 +49,9 @@ Namespace ChinhDo.Transactions
             End Sub
 
             Public Sub Rollback(enlistment As Enlistment) Implements IEnlistmentNotification.Rollback
+                ' What was written at the path since goes, for what was there before.
+                If Directory.Exists(Original) Then Directory.Delete(Original, True)
+                If File.Exists(Original) Then File.Delete(Original)
                 If IsDirectory Then Directory.Move(Aside, Original) Else File.Move(Aside, Original)
                 enlistment.Done()
             End Sub
