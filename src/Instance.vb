@@ -16,14 +16,15 @@ Public Class Instance
     Const INSTALL_NAME As String = "install.bat"
 
     ''' <summary>
-    ''' Every read and every write reopens the whole file as UTF-8.
+    ''' Every read and every write reopens the whole file as UTF-8, written without a byte order
+    ''' mark, which would spoil the script's first line.
     ''' </summary>
     Private Shared Property FileText() As String()
         Get
             Return File.ReadAllLines(INSTALL_NAME, System.Text.Encoding.UTF8)
         End Get
         Set(ByVal value As String())
-            File.WriteAllLines(INSTALL_NAME, value, System.Text.Encoding.UTF8)
+            File.WriteAllLines(INSTALL_NAME, value, New System.Text.UTF8Encoding(False))
         End Set
     End Property
 

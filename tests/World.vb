@@ -108,6 +108,51 @@ Friend Module World
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Puts the release folder on the update server as the app's new version, the only one that
+    ''' inovarupdater/versao64.xml lists, and gives the archive's name.
+    ''' </summary>
+    Public Function Publish(app As AppItem, version As String, release As String, Optional status As UpdateType = UpdateType.Normal) As String
+        Dim name = app.ToString() & "_" & Guid.NewGuid().ToString("N") & ".7z"
+        Directory.CreateDirectory(Path.Combine(WebRoot, app.ToString()))
+        MyZip.CompressDirectory(release, Path.Combine(WebRoot, app.ToString(), name))
+        Directory.CreateDirectory(Path.Combine(WebRoot, "inovarupdater"))
+        Dim list = <root>
+                       <<%= app.ToString() %> value=<%= CInt(app) %>>
+                           <Assembly><%= version %></Assembly>
+                           <Day><%= Now.ToString("yyyy-MM-dd") %></Day>
+                           <File><%= name %></File>
+                           <UpdateStatus><%= CInt(status) %></UpdateStatus>
+                       </>
+                   </root>
+        list.Save(Path.Combine(WebRoot, "inovarupdater", "versao64.xml"))
+        Return name
+    End Function
+
+    ''' <summary>
+    ''' An app's folder with its Web.config (naming the e-mail database), old.txt, App_Data/data.txt
+    ''' and the manifest of the installed version.
+    ''' </summary>
+    Public Function MakeSite(installedVersion As String) As String
+        Dim site = Path.Combine(NewFolder(), "site")
+        Directory.CreateDirectory(Path.Combine(site, "App_Data"))
+        File.WriteAllText(Path.Combine(site, "App_Data", "data.txt"), "data")
+        File.WriteAllText(Path.Combine(site, "old.txt"), "old")
+        File.WriteAllText(Path.Combine(site, "manifest.update"), "version: " & installedVersion & vbLf)
+        Call <configuration><connectionStrings><add name="mail" connectionString=<%= ConnectionStringOf("emaildata") %>/></connectionStrings></configuration>.Save(Path.Combine(site, "Web.config"))
+        Return site
+    End Function
+
+    ''' <summary>
+    ''' A release of an app: its manifest (keeping App_Data and Web.config) and new.txt.
+    ''' </summary>
+    Public Function MakeRelease(version As String) As String
+        Dim release = NewFolder()
+        File.WriteAllText(Path.Combine(release, "manifest.update"), "version: " & version & vbLf & "keep: App_Data" & vbLf & "keep: Web.config" & vbLf)
+        File.WriteAllText(Path.Combine(release, "new.txt"), version)
+        Return release
+    End Function
+
     Public Function MailsSent() As List(Of String)
         SyncLock Mails
             Return Mails.ToList()

@@ -1,0 +1,162 @@
+Imports Services.MyXML
+
+''' <summary>
+''' J7 the hourly tick and J8 "update now", from the update server to the app's folder.
+''' </summary>
+Public Class TickTests
+    Public Sub New()
+        World.Enter()
+    End Sub
+
+    Private Shared Sub Schedule(frequencia As Integer, horas As Integer, Optional caminho As String = "")
+        Dim configs = New Config.Configs().Load()
+        configs.Frequencia = frequencia : configs.Dias = Now.DayOfWeek + 1 : configs.Horas = horas : configs.Caminho = caminho
+        configs.Save()
+        Dim escola = New Config.Escola().Load()
+        escola.Nome = "Escola" : escola.NomeImpressao = "E" : escola.Cod_Cliente = "" : escola.Email = ""
+        escola.EmailResp = "dir@school.example" : escola.RecebeAvisos = True : escola.NomeImpressaoProfissional = "" : escola.NIF = "500"
+        escola.Save()
+    End Sub
+
+    ''' <summary>
+    ''' Runs the example, the service's stand-in, in the folder: one tick.
+    ''' </summary>
+    Private Shared Function RunService(folder As String, ParamArray args() As String) As String
+        For Each f In {"Example.exe", "Example.exe.config", "Services.dll", "Stubs.dll", "RestSharp.dll", "install.bat"}
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, f), Path.Combine(folder, f), True)
+        Next
+        Dim info As New ProcessStartInfo("mono", "Example.exe " & String.Join(" ", args)) With {
+            .WorkingDirectory = folder, .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
+        Using p = Process.Start(info)
+            Dim output = p.StandardOutput.ReadToEnd() & p.StandardError.ReadToEnd()
+            p.WaitForExit()
+            Return output
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub ScheduledTickInstallsTheNewVersionOnce()
+        Dim service = World.EnterNewFolder()
+        File.WriteAllText("root_urls.dat", World.ServerUrl)
+        Dim site = World.MakeSite("1.0.0.0")
+        World.InstallApp(AppItem.InovarASE, site)
+        Schedule(0, Now.Hour)
+        Dim archive = World.Publish(AppItem.InovarASE, "2.0.0.0", World.MakeRelease("2.0.0.0"))
+
+        Assert.Contains("Tick done.", RunService(service))
+
+        Assert.Equal({"App_Data", "Web.config", "manifest.update", "new.txt", "online_version.txt"},
+                     Directory.GetFileSystemEntries(site).Select(AddressOf Path.GetFileName).OrderBy(Function(f) f, StringComparer.Ordinal))
+        Assert.Equal("data", File.ReadAllText(Path.Combine(site, "App_Data", "data.txt")))
+        Assert.StartsWith("2.0.0.0", File.ReadAllText(Path.Combine(site, "online_version.txt")))
+        Assert.True(File.Exists(Path.Combine(service, "Tmp", "InovarASE", Now.ToString("yyyyMMdd") & ".7z")))
+        Dim mail = World.MailsSent().Single()
+        Assert.Contains("- InovarASE: 2.0.0.0", mail)
+
+        Assert.Contains("Tick done.", RunService(service, "--force"))
+        Assert.Single(World.MailsSent())
+        SyncLock World.Requests
+            Assert.Single(World.Requests.Where(Function(r) r.StartsWith("GET") AndAlso r.EndsWith(archive)))
+        End SyncLock
+    End Sub
+
+    <Fact>
+    Public Sub TickOutsideTheScheduleOrNeverCheckingInstallsNothing()
+        Dim site = World.MakeSite("1.0.0.0")
+        World.InstallApp(AppItem.InovarASE, site)
+        World.Publish(AppItem.InovarASE, "2.0.0.0", World.MakeRelease("2.0.0.0"))
+        Schedule(0, (Now.Hour + 1) Mod 24)
+        Call New TimerTick().Work(False)
+        Assert.True(File.Exists(Path.Combine(site, "old.txt")))
+        Assert.Empty(World.MailsSent())
+
+        Schedule(3, -1)
+        SyncLock World.Requests
+            World.Requests.Clear()
+        End SyncLock
+        Call New TimerTick().Work(False)
+        Assert.True(File.Exists(Path.Combine(site, "old.txt")))
+        SyncLock World.Requests
+            Assert.DoesNotContain(World.Requests, Function(r) r.EndsWith("versao64.xml"))
+        End SyncLock
+    End Sub
+
+    <Fact>
+    Public Sub UpdateNowDownloadsIntoTheFolderAndWarns()
+        Dim site = World.MakeSite("1.0.0.0")
+        World.InstallApp(AppItem.InovarASE, site)
+        Dim archive = World.Publish(AppItem.InovarASE, "2.0.0.0", World.MakeRelease("2.0.0.0"))
+        Dim downloads = World.NewFolder() & Path.DirectorySeparatorChar
+        Schedule(1, -1, downloads)
+
+        Call New TimerTick().WorkByApp(AppItem.InovarASE)
+
+        Assert.True(File.Exists(Path.Combine(downloads, archive)))
+        Assert.True(File.Exists(Path.Combine(site, "old.txt")))
+        Dim mail = World.MailsSent().Single()
+        Assert.Contains("Há novas versões disponíveis", mail)
+        Assert.Contains(downloads, mail)
+
+        Schedule(2, -1, downloads)
+        Call New TimerTick().WorkByApp(AppItem.InovarASE)
+        Assert.Equal(2, World.MailsSent().Count)
+        Assert.DoesNotContain("descarregado", World.MailsSent()(1))
+    End Sub
+
+    <Fact>
+    Public Sub LicensedAppStaysBehindItsLicence()
+        Dim unlicensed = World.MakeSite("1.0.0.0")
+        World.InstallApp(AppItem.InovarASE, unlicensed)
+        Dim licensed = World.MakeSite("1.0.0.0")
+        World.InstallApp(AppItem.InovarProfissional, licensed)
+        World.Publish(AppItem.InovarASE, "2.0.0.0", World.MakeRelease("2.0.0.0"))
+        Dim list = XDocument.Load(Path.Combine(World.WebRoot, "inovarupdater", "versao64.xml"))
+        list.Root.Add(<InovarProfissional value="1"><Assembly>2.0.0.0</Assembly><File>p.7z</File></InovarProfissional>)
+        list.Save(Path.Combine(World.WebRoot, "inovarupdater", "versao64.xml"))
+
+        Dim found = New TimerTick().CheckForNewVersionsAndUpdateCache()
+
+        Assert.Equal({unlicensed}, found.Keys)
+        Assert.Equal(World.ServerUrl & "/InovarASE/" & Web.Load(AppItem.InovarASE).File, found(unlicensed).Single())
+        Assert.False(New AppHelper.Policy(AppItem.InovarProfissional).CanBeTransfered)
+        Assert.Equal(1, New AppHelper.Policy(AppItem.InovarProfissional).GetLocalMajorVersion())
+        Assert.Equal(0, New AppHelper.Policy(AppItem.InovarAlunos).GetLocalMajorVersion())
+    End Sub
+
+    <Fact>
+    Public Sub LogsAreArchivedEvery30Days()
+        Log.Write("an entry")
+        Call New BackupManager().Run()
+        Assert.True(File.Exists(Path.Combine(Log.GetPath(), "log.txt")))
+
+        Dim app = New AppState.App().Load()
+        app.BackupManagerWorked = Now.AddDays(-31)
+        app.Save()
+        Call New BackupManager().Run()
+        Assert.Empty(Directory.GetFiles(Log.GetPath()))
+        Dim archive = Path.Combine(C.Config.ArchivePath, "TextLogs", Now.ToString("yyyyMMdd") & ".7z")
+        Dim out = World.NewFolder()
+        MyZip.ExtractArchive(archive, out)
+        Assert.Contains("an entry", File.ReadAllText(Path.Combine(out, "log.txt")))
+        Assert.False(AppStateHelper.CheckIfCanWorkOnBackups())
+    End Sub
+
+    <Fact>
+    Public Sub DueDatabaseCopiesAreArchivedByTheTick()
+        Schedule(3, -1)
+        Dim sql = New Config.SQLServer().Load()
+        sql.CopyHour = Now.Hour
+        sql.CopyDays(BdItem.SyncGeneric).DaysOfInterval = 1
+        sql.Save()
+        World.Database("syncgeneric", "create table T (a int)")
+
+        Call New TimerTick().Work(False)
+
+        Dim folder = Path.Combine(C.Config.ArchivePath, "BD")
+        Assert.Equal({Now.ToString("yyyyMMdd") & ".7z"}, Directory.GetFiles(folder).Select(AddressOf Path.GetFileName))
+        Dim out = World.NewFolder()
+        MyZip.ExtractArchive(Path.Combine(folder, Now.ToString("yyyyMMdd") & ".7z"), out)
+        Assert.Equal({"syncgeneric.bak"}, Directory.GetFiles(out).Select(AddressOf Path.GetFileName))
+        Assert.False(AppStateHelper.CheckIfCanMakeSQLBak(BdItem.SyncGeneric, False))
+    End Sub
+End Class
