@@ -8,9 +8,9 @@ Public Class TickTests
         World.Enter()
     End Sub
 
-    Private Shared Sub Schedule(frequencia As Integer, horas As Integer, Optional caminho As String = "")
+    Private Shared Sub Schedule(frequencia As Integer, dias As Integer, horas As Integer, Optional caminho As String = "")
         Dim configs = New Config.Configs().Load()
-        configs.Frequencia = frequencia : configs.Dias = Now.DayOfWeek + 1 : configs.Horas = horas : configs.Caminho = caminho
+        configs.Frequencia = frequencia : configs.Dias = dias : configs.Horas = horas : configs.Caminho = caminho
         configs.Save()
         Dim escola = New Config.Escola().Load()
         escola.Nome = "Escola" : escola.NomeImpressao = "E" : escola.Cod_Cliente = "" : escola.Email = ""
@@ -40,7 +40,7 @@ Public Class TickTests
         File.WriteAllText("root_urls.dat", World.ServerUrl)
         Dim site = World.MakeSite("1.0.0.0")
         World.InstallApp(AppItem.InovarASE, site)
-        Schedule(0, Now.Hour)
+        Schedule(0, Now.DayOfWeek + 1, -1)
         Dim archive = World.Publish(AppItem.InovarASE, "2.0.0.0", World.MakeRelease("2.0.0.0"))
 
         Assert.Contains("Tick done.", RunService(service))
@@ -65,12 +65,12 @@ Public Class TickTests
         Dim site = World.MakeSite("1.0.0.0")
         World.InstallApp(AppItem.InovarASE, site)
         World.Publish(AppItem.InovarASE, "2.0.0.0", World.MakeRelease("2.0.0.0"))
-        Schedule(0, (Now.Hour + 1) Mod 24)
+        Schedule(0, (Now.DayOfWeek + 1) Mod 7 + 1, -1)
         Call New TimerTick().Work(False)
         Assert.True(File.Exists(Path.Combine(site, "old.txt")))
         Assert.Empty(World.MailsSent())
 
-        Schedule(3, -1)
+        Schedule(3, 0, -1)
         SyncLock World.Requests
             World.Requests.Clear()
         End SyncLock
@@ -87,7 +87,7 @@ Public Class TickTests
         World.InstallApp(AppItem.InovarASE, site)
         Dim archive = World.Publish(AppItem.InovarASE, "2.0.0.0", World.MakeRelease("2.0.0.0"))
         Dim downloads = World.NewFolder() & Path.DirectorySeparatorChar
-        Schedule(1, -1, downloads)
+        Schedule(1, 0, -1, downloads)
 
         Call New TimerTick().WorkByApp(AppItem.InovarASE)
 
@@ -97,7 +97,7 @@ Public Class TickTests
         Assert.Contains("Há novas versões disponíveis", mail)
         Assert.Contains(downloads, mail)
 
-        Schedule(2, -1, downloads)
+        Schedule(2, 0, -1, downloads)
         Call New TimerTick().WorkByApp(AppItem.InovarASE)
         Assert.Equal(2, World.MailsSent().Count)
         Assert.DoesNotContain("descarregado", World.MailsSent()(1))
@@ -143,7 +143,7 @@ Public Class TickTests
 
     <Fact>
     Public Sub DueDatabaseCopiesAreArchivedByTheTick()
-        Schedule(3, -1)
+        Schedule(3, 0, -1)
         Dim sql = New Config.SQLServer().Load()
         sql.CopyHour = Now.Hour
         sql.CopyDays(BdItem.SyncGeneric).DaysOfInterval = 1
