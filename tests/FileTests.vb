@@ -121,7 +121,7 @@ Public Class FileTests
     <Fact>
     Public Sub AfterUpdateStepRunsInItsOwnDomainWithTheFolder()
         Dim dll = Path.Combine(_folder, "AfterUpdate.dll")
-        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GalmelioTasks.dll"), dll)
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GalmelioTasks.exe"), dll)
         Utils.ShadowExecute(dll, "AfterUpdate", _folder)
         Assert.Equal("ran", File.ReadAllText(Path.Combine(_folder, "afterupdate.txt")))
         ' A type that is not there is logged.

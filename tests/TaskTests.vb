@@ -10,7 +10,7 @@ Public Class TaskTests
         World.Enter()
         World.InstallApp(AppItem.InovarProfissional, World.MainApp)
         Directory.CreateDirectory(_bin)
-        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GalmelioTasks.dll"), Path.Combine(_bin, "GalmelioTasks.dll"), True)
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GalmelioTasks.exe"), Path.Combine(_bin, "GalmelioTasks.dll"), True)
         File.Delete(Path.Combine(_bin, "ran.txt"))
     End Sub
 

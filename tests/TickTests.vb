@@ -124,6 +124,36 @@ Public Class TickTests
     End Sub
 
     <Fact>
+    Public Sub NewerUpdaterReplacesItselfAndEndsTheTick()
+        Dim updater = Path.Combine(World.WebRoot, "inovarupdater")
+        Directory.CreateDirectory(updater)
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GalmelioTasks.exe"), Path.Combine(updater, "BeforeUpdate.dll"))
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GalmelioTasks.exe"), Path.Combine(updater, "AutoUpdate.exe"))
+        File.WriteAllText(Path.Combine(updater, "version.xml"), "<root><Assembly version=""9.0.0.0""/><Beta>1</Beta></root>")
+        Dim folder = World.EnterNewFolder()
+        Schedule(3, 0, -1)
+
+        File.WriteAllText("root_urls.dat", World.ServerUrl)
+
+        ' A beta is taken only when the settings ask for betas.
+        Assert.Contains("Tick done.", RunService(folder))
+        Assert.False(File.Exists("AutoUpdate.exe"))
+        Assert.Equal({"ran"}, File.ReadAllLines("beforeupdate.txt"))
+        Assert.False(File.Exists("BeforeUpdate.dll"))
+
+        File.WriteAllText(Path.Combine(updater, "version.xml"), "<root><Assembly version=""9.0.0.0""/><Beta>0</Beta></root>")
+        Assert.Contains("Tick done.", RunService(folder))
+        Assert.Equal("S", New AppState.App().Load().Update)
+        For i = 1 To 100
+            If File.Exists("autoupdate.txt") Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.True(File.Exists(Path.Combine(folder, "autoupdate.txt")))
+        ' The before-update step ran once for its version.
+        Assert.Equal({"ran"}, File.ReadAllLines("beforeupdate.txt"))
+    End Sub
+
+    <Fact>
     Public Sub LogsAreArchivedEvery30Days()
         Log.Write("an entry")
         Call New BackupManager().Run()

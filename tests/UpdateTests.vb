@@ -20,7 +20,7 @@ Public Class UpdateTests
         File.WriteAllText(Path.Combine(_release, "new.txt"), "new")
         File.WriteAllText(Path.Combine(_release, "bin", "new.dll"), "new")
         File.WriteAllText(Path.Combine(_release, "web.config"), "<configuration><system.web><compilation debug=""false""/></system.web></configuration>")
-        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GalmelioTasks.dll"), Path.Combine(_release, "AfterUpdate.dll"))
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GalmelioTasks.exe"), Path.Combine(_release, "AfterUpdate.dll"))
     End Sub
 
     Private Function Pack() As String

@@ -64,6 +64,9 @@ Friend Module World
             File.Delete(f)
         Next
         If Directory.Exists("Logs") Then Directory.Delete("Logs", True)
+        For Each f In {"version.xml", "BeforeUpdate.dll", "AutoUpdate.exe"}
+            File.Delete(Path.Combine(WebRoot, "inovarupdater", f))
+        Next
         SyncLock Mails
             Mails.Clear()
         End SyncLock

@@ -35,7 +35,7 @@ Namespace GalmelioUpdater.API
         ''' <summary>
         ''' The app folder's manifest, with the kept paths in full; an empty one when there is none.
         ''' </summary>
-        Public Shared Function [Get](app As Object, appPath As String) As AppManifest
+        Public Shared Function [Get](app As GalmelioMais.Core.Shared.AppItem, appPath As String) As AppManifest
             Dim manifest As New AppManifest
             Dim file = Path.Combine(appPath, FileName)
             If Not IO.File.Exists(file) Then Return manifest

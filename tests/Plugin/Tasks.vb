@@ -25,6 +25,15 @@ Public Class MarkTask
     End Sub
 End Class
 
+''' <summary>
+''' Run as the updater's new AutoUpdate.exe: leaves autoupdate.txt in the current folder.
+''' </summary>
+Public Module AutoUpdate
+    Public Sub Main()
+        File.WriteAllText("autoupdate.txt", "ran")
+    End Sub
+End Module
+
 Namespace Global
     ''' <summary>
     ''' An after-update step: its constructor gets the app's folder and leaves afterupdate.txt there.
@@ -32,6 +41,15 @@ Namespace Global
     Public Class AfterUpdate
         Public Sub New(folder As String)
             File.WriteAllText(Path.Combine(folder, "afterupdate.txt"), "ran")
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' The updater's before-update step: leaves beforeupdate.txt in the folder it is given.
+    ''' </summary>
+    Public Class BeforeUpdate
+        Public Sub New(folder As String)
+            File.AppendAllText(Path.Combine(folder, "beforeupdate.txt"), "ran" & vbLf)
         End Sub
     End Class
 End Namespace
