@@ -13,7 +13,6 @@ Public Class DatabaseTests
     <Fact>
     Public Sub AppBackupWritesTodaysBakFilesThatMoveToTheirFolder()
         Dim backupFolder = Path.Combine(World.SqlServer, "Backup")
-        If Directory.Exists(backupFolder) Then Directory.Delete(backupFolder, True)
         World.Database("inovarprofissional", "create table T (a int)", "insert into T values (42)")
 
         Call New Service().Backup(AppItem.InovarProfissional)

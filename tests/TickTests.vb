@@ -174,6 +174,7 @@ Public Class TickTests
     <Fact>
     Public Sub DueDatabaseCopiesAreArchivedByTheTick()
         Schedule(3, 0, -1)
+        If Now.Minute = 59 Then Threading.Thread.Sleep((61 - Now.Second) * 1000)
         Dim sql = New Config.SQLServer().Load()
         sql.CopyHour = Now.Hour
         sql.CopyDays(BdItem.SyncGeneric).DaysOfInterval = 1

@@ -56,7 +56,7 @@ Friend Module World
     End Sub
 
     ''' <summary>
-    ''' Back in the world's folder, with fresh settings and state files.
+    ''' Back in the world's folder, with fresh settings and state files and an empty backup folder on the server.
     ''' </summary>
     Public Sub Enter()
         Environment.CurrentDirectory = Root
@@ -64,6 +64,7 @@ Friend Module World
             File.Delete(f)
         Next
         If Directory.Exists("Logs") Then Directory.Delete("Logs", True)
+        If Directory.Exists(Path.Combine(SqlServer, "Backup")) Then Directory.Delete(Path.Combine(SqlServer, "Backup"), True)
         For Each f In {"version.xml", "BeforeUpdate.dll", "AutoUpdate.exe"}
             File.Delete(Path.Combine(WebRoot, "inovarupdater", f))
         Next
