@@ -27,8 +27,9 @@ Public Class Policy
     Public ReadOnly Property CanBeTransfered As Boolean
         Get
             Dim online = MyXML.Web.Load(_app).Assembly
-            If Utils.GetVersion(online) <= Utils.GetVersion(InstalledVersion()) Then Return False
-            Return New TimerTick().CanDownload(_app, GetLocalMajorVersion(), MajorOf(online))
+            Dim installed = InstalledVersion()
+            If Utils.GetVersion(online) <= Utils.GetVersion(installed) Then Return False
+            Return New TimerTick().CanDownload(_app, MajorOf(installed), MajorOf(online))
         End Get
     End Property
 
