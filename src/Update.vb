@@ -312,19 +312,19 @@ Public Class Update
             ' With it, tempDirectory becomes "D:\Sites\_compilation".
             Dim hostPath As String = appPath.TrimEnd(IO.Path.DirectorySeparatorChar)
 
-            If IO.File.Exists(IO.Path.Combine(hostPath, "web.config")) = False Then Exit Sub
+            If IO.File.Exists(IO.Path.Combine(hostPath, "Web.config")) = False Then Exit Sub
 
             If IO.Directory.Exists(IO.Path.Combine(hostPath, "bin")) = False Then Exit Sub
 
             Dim currDirectory As IO.DirectoryInfo = IO.Directory.GetParent(hostPath)
 
-            Dim configFilename As String = IO.Path.Combine(hostPath, "web.config")
+            Dim configFilename As String = IO.Path.Combine(hostPath, "Web.config")
 
             Dim compilationPath As String = IO.Path.Combine(currDirectory.FullName, "_compilation")
 
             Dim configDoc As XDocument = XDocument.Load(configFilename)
 
-            ' First throws if there is no compilation element; the Catch then leaves web.config
+            ' First throws if there is no compilation element; the Catch then leaves Web.config
             ' unchanged.
             Dim compilation As XElement = configDoc.Descendants("compilation").First()
 
@@ -374,7 +374,7 @@ Public Class Update
             Dim hostPath As String = appPath.TrimEnd(IO.Path.DirectorySeparatorChar)
 
             'validar caminhos para setapppool pipeline
-            Dim configFilename As String = IO.Path.Combine(hostPath, "web.config")
+            Dim configFilename As String = IO.Path.Combine(hostPath, "Web.config")
 
             If IO.File.Exists(configFilename) = False Then Exit Sub
 

@@ -19,7 +19,7 @@ Public Class UpdateTests
         File.WriteAllText(Path.Combine(_release, "manifest.update"), "version: 2.0.0.0" & vbLf & "keep: App_Data" & vbLf)
         File.WriteAllText(Path.Combine(_release, "new.txt"), "new")
         File.WriteAllText(Path.Combine(_release, "bin", "new.dll"), "new")
-        File.WriteAllText(Path.Combine(_release, "web.config"), "<configuration><system.web><compilation debug=""false""/></system.web></configuration>")
+        File.WriteAllText(Path.Combine(_release, "Web.config"), "<configuration><system.web><compilation debug=""false""/></system.web></configuration>")
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GalmelioTasks.exe"), Path.Combine(_release, "AfterUpdate.dll"))
     End Sub
 
@@ -43,9 +43,9 @@ Public Class UpdateTests
         Assert.True(update.Start(AppItem.InovarAlunos, archive), update.GetLastError())
 
         Assert.Equal("", update.GetLastError())
-        Assert.Equal({"App_Data/data.txt", "afterupdate.txt", "bin/new.dll", "manifest.update", "new.txt", "web.config"}, Files())
+        Assert.Equal({"App_Data/data.txt", "Web.config", "afterupdate.txt", "bin/new.dll", "manifest.update", "new.txt"}, Files())
         Assert.Equal(Path.Combine(Path.GetDirectoryName(_site), "_compilation"),
-                     XDocument.Load(Path.Combine(_site, "web.config")).Descendants("compilation").Single().@tempDirectory)
+                     XDocument.Load(Path.Combine(_site, "Web.config")).Descendants("compilation").Single().@tempDirectory)
         Assert.False(File.Exists(archive))
         Assert.Contains("A colocar aplicação offline (2/11)", steps)
         Assert.True(File.Exists(Path.Combine(C.Config.TmpPath, "InovarAlunos", Now.ToString("yyyyMMdd") & ".7z")))
