@@ -21,18 +21,10 @@ Public Class AppStateTests
     End Sub
 
     <Fact>
-    Public Sub LicenceWarningOnceADayAndBackupsEvery30Days()
+    Public Sub LicenceWarningOnceADay()
         Assert.True(AppStateHelper.CheckIfCanSendWarningLicence())
         AppStateHelper.UpdateLastLicenceWarning()
         Assert.False(AppStateHelper.CheckIfCanSendWarningLicence())
-
-        Assert.False(AppStateHelper.CheckIfCanWorkOnBackups())
-        Dim app = New AppState.App().Load()
-        app.BackupManagerWorked = Now.AddDays(-31)
-        app.Save()
-        Assert.True(AppStateHelper.CheckIfCanWorkOnBackups())
-        AppStateHelper.BackupManagerWorked()
-        Assert.False(AppStateHelper.CheckIfCanWorkOnBackups())
     End Sub
 
     <Fact>

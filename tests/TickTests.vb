@@ -155,20 +155,23 @@ Public Class TickTests
 
     <Fact>
     Public Sub LogsAreArchivedEvery30Days()
+        ' A new appstate: the first run archives.
         Log.Write("an entry")
-        Call New BackupManager().Run()
-        Assert.True(File.Exists(Path.Combine(Log.GetPath(), "log.txt")))
-
-        Dim app = New AppState.App().Load()
-        app.BackupManagerWorked = Now.AddDays(-31)
-        app.Save()
         Call New BackupManager().Run()
         Assert.Empty(Directory.GetFiles(Log.GetPath()))
         Dim archive = Path.Combine(C.Config.ArchivePath, "TextLogs", Now.ToString("yyyyMMdd") & ".7z")
         Dim out = World.NewFolder()
         MyZip.ExtractArchive(archive, out)
         Assert.Contains("an entry", File.ReadAllText(Path.Combine(out, "log.txt")))
-        Assert.False(AppStateHelper.CheckIfCanWorkOnBackups())
+
+        Log.Write("a later entry")
+        Call New BackupManager().Run()
+        Assert.True(File.Exists(Path.Combine(Log.GetPath(), "log.txt")))
+        Dim app = New AppState.App().Load()
+        app.BackupManagerWorked = Now.AddDays(-31)
+        app.Save()
+        Call New BackupManager().Run()
+        Assert.Empty(Directory.GetFiles(Log.GetPath()))
     End Sub
 
     <Fact>

@@ -70,7 +70,7 @@ Namespace MyXML
 
                     Me.Update = appElement.<Update>.Value.As(Of String)("")
                     Me.ExpiraLicencaAviso = appElement.<ExpiraLicencaAviso>.Value.ToDate(Now)
-                    Me.BackupManagerWorked = appElement.<BackupManagerWorked>.Value.ToDate(Now)
+                    Me.BackupManagerWorked = appElement.<BackupManagerWorked>.Value.ToDate(Date.MinValue) ' empty: never, so the first tick archives the logs
                     ' FailedUpdateAttempts is stored under the element ActualizacoesFalhadas,
                     ' which AppState_v03 creates.
                     Me.FailedUpdateAttempts = appElement.<ActualizacoesFalhadas>.Value.As(Of Integer)(0)
