@@ -32,8 +32,8 @@ Friend Module World
         For Each name In Databases
             Database(name)
         Next
-        Database("emaildata", "create table D_Configuracao (SMTP text, LoginSMTP text, PasswSMTP text, PortaSMTP int, SMTPEnableSSL int)",
-                 "insert into D_Configuracao values ('127.0.0.1', 'updater@school.example', '', " & SmtpPort & ", 0)")
+        Database("emaildata", "create table D_Configuracao (SMTP text, LoginSMTP text, PasswSMTP text, PortaSMTP int, SMTPEnableSSL int)")
+        Insert("emaildata", "D_Configuracao", "127.0.0.1", "updater@school.example", "", SmtpPort, 0)
         Database("escola")
         GalmelioMais.Core.SQL.SetConnectionString(CType(-1, BdItem), ConnectionStringOf("escola"))
 
@@ -49,7 +49,7 @@ Friend Module World
     ''' </summary>
     Public Sub InstallApp(app As AppItem, folder As String)
         Dim configPath = "configs.xml"
-        Dim builds As New MyXML.Config.Pathes()
+        Call New MyXML.Config.Pathes().Load() ' makes configs.xml when there is none
         Dim doc = XDocument.Load(configPath)
         doc.Root.Element("Pathes").Elements().First(Function(e) e.@value = CInt(app).ToString()).Value = folder
         doc.Save(configPath)
@@ -109,6 +109,20 @@ Friend Module World
                     command.ExecuteNonQuery()
                 End Using
             Next
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A row in a table of a database of the SQL Server stand-in, its values as parameters.
+    ''' </summary>
+    Public Sub Insert(name As String, table As String, ParamArray values() As Object)
+        Using connection As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & Path.Combine(SqlServer, name & ".db")), command = connection.CreateCommand()
+            connection.Open()
+            command.CommandText = "insert into " & table & " values (" & String.Join(", ", values.Select(Function(v, i) "@p" & i)) & ")"
+            For i = 0 To values.Length - 1
+                command.Parameters.AddWithValue("@p" & i, values(i))
+            Next
+            command.ExecuteNonQuery()
         End Using
     End Sub
 
