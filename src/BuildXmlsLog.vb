@@ -23,6 +23,9 @@ Public Class BuildXmlsLog
     Private Sub MoveFromDBToDisk()
         Dim toRemove As List(Of DTO), inList As String
 
+        ' When nothing in this process loaded the connection strings yet, look SyncGeneric's up.
+        If SQL.GetConnectionString(BdItem.SyncGeneric) = "" Then SQL.SetConnectionString(BdItem.SyncGeneric, MSSQL.ConnectionString.GetToBdItem()(BdItem.SyncGeneric))
+
         'Do it in blocks of 1000
         Do
             'Get the files to move

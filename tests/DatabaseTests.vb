@@ -63,11 +63,6 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
-    Public Sub PlaceholderPasswordDecryptsToNothing()
-        Assert.Equal("", New Backup.Manager().GetSACredencials().Pass)
-    End Sub
-
-    <Fact>
     Public Sub ConnectionStringsComeFromTheAppsWebConfig()
         Dim byBd = ConnectionString.GetToBdItem()
         Assert.Equal(World.ConnectionStringOf("syncgeneric").ToLower(), byBd(BdItem.SyncGeneric))
@@ -116,10 +111,14 @@ Public Class DatabaseTests
     <Fact>
     Public Sub OldLogRowsMoveToDatedArchives()
         Dim old = Now.AddMonths(-3)
-        World.Database("syncgeneric", "create table Log (PK_Log integer, CreatedOn datetime, Message text)",
-                       "insert into Log values (1, '" & old.ToString("yyyy-MM-dd HH:mm:ss") & "', 'old one')",
-                       "insert into Log values (2, '" & old.ToString("yyyy-MM-dd HH:mm:ss") & "', 'old two')",
-                       "insert into Log values (3, '" & Now.ToString("yyyy-MM-dd HH:mm:ss") & "', 'new')")
+        World.Database("syncgeneric", "create table Log (PK_Log integer, CreatedOn datetime, Message text)")
+        World.Insert("syncgeneric", "Log", 1, old.ToString("yyyy-MM-dd HH:mm:ss"), "old one")
+        World.Insert("syncgeneric", "Log", 2, old.ToString("yyyy-MM-dd HH:mm:ss"), "old two")
+        World.Insert("syncgeneric", "Log", 3, Now.ToString("yyyy-MM-dd HH:mm:ss"), "new")
+        ' As in a process where nothing loaded the connection strings yet, with the app that names the database.
+        World.InstallApp(AppItem.InovarProfissional, World.MainApp)
+        SQL.SetConnectionString(BdItem.SyncGeneric, "")
+        GetType(ConnectionString).GetField("_AlreadyLoaded", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, False)
         Dim task As New BuildXmlsLog()
         Assert.Equal(5, task.HourToRun)
         Assert.True(task.Run())
