@@ -95,10 +95,22 @@ Namespace GalmelioMais.Core
 
         Private Shared Function ServerFolder(cnn As String) As String
             Dim folder = Part(cnn, "Data Source", "Server", "Address").Replace("\"c, IO.Path.DirectorySeparatorChar)
-            If folder = "" OrElse Not IO.Directory.Exists(folder) Then
+            Dim found = If(folder = "", Nothing, OnDisk(IO.Path.GetFullPath(folder)))
+            If found Is Nothing OrElse Not IO.Directory.Exists(found) Then
                 Throw New InvalidOperationException("A network-related error occurred: the server '" & folder & "' was not found.")
             End If
-            Return folder
+            Return found
+        End Function
+
+        ''' <summary>
+        ''' The path as it stands on disk, each part matched ignoring case, as SQL Server's server and
+        ''' database names are; Nothing when there is none.
+        ''' </summary>
+        Private Shared Function OnDisk(path As String) As String
+            If path = "" OrElse IO.File.Exists(path) OrElse IO.Directory.Exists(path) Then Return path
+            Dim parent = OnDisk(IO.Path.GetDirectoryName(path))
+            If parent Is Nothing OrElse Not IO.Directory.Exists(parent) Then Return Nothing
+            Return IO.Directory.GetFileSystemEntries(parent).FirstOrDefault(Function(e) String.Equals(IO.Path.GetFileName(e), IO.Path.GetFileName(path), StringComparison.OrdinalIgnoreCase))
         End Function
 
         Private Shared Function BackupFolder(server As String) As String
@@ -153,7 +165,7 @@ Namespace GalmelioMais.Core
         End Function
 
         Private Shared Function DatabaseFile(server As String, database As String) As String
-            Dim file = IO.Path.Combine(server, database.ToLowerInvariant() & ".db")
+            Dim file = OnDisk(IO.Path.Combine(server, database & ".db"))
             If database = "" OrElse Not IO.File.Exists(file) Then
                 Throw New InvalidOperationException("Cannot open database """ & database & """ requested by the login.")
             End If
