@@ -10,10 +10,7 @@ Namespace SevenZip
     End Enum
 
     Public Enum CompressionLevel
-        None
         Fast
-        Normal
-        Ultra
     End Enum
 
     Public Enum CompressionMethod
@@ -48,12 +45,15 @@ Namespace SevenZip
 
     Public Class SevenZipCompressor
         Public Property ArchiveFormat As OutArchiveFormat = OutArchiveFormat.SevenZip
-        Public Property CompressionLevel As CompressionLevel = CompressionLevel.Normal
+        Public Property CompressionLevel As CompressionLevel = CompressionLevel.Fast
         Public Property CompressionMethod As CompressionMethod = CompressionMethod.Lzma2
 
-        Private Function Options() As String()
-            Dim level = {0, 1, 5, 9}(CInt(CompressionLevel))
-            Return {"-t7z", "-m0=lzma2", "-mx=" & level, "-y"}
+        ''' <summary>
+        ''' 7z's options, and a new archive in place of one of the same name (7z a would add to it).
+        ''' </summary>
+        Private Function Options(archiveName As String) As String()
+            File.Delete(Native(archiveName))
+            Return {"-t7z", "-m0=lzma2", "-mx=1", "-y", Native(archiveName), "--"}
         End Function
 
         ''' <summary>
@@ -63,14 +63,14 @@ Namespace SevenZip
             Dim folder = Native(directory)
             Dim entries = If(recursion, IO.Directory.GetFileSystemEntries(folder), IO.Directory.GetFiles(folder))
             If entries.Length = 0 Then Return
-            Run(folder, Nothing, {"a"}.Concat(Options()).Concat({Native(archiveName), "--"}).Concat(entries.Select(Function(e) IO.Path.GetFileName(e))).ToArray())
+            Run(folder, Nothing, {"a"}.Concat(Options(archiveName)).Concat(entries.Select(Function(e) IO.Path.GetFileName(e))).ToArray())
         End Sub
 
         ''' <summary>
         ''' Packs the files under their own names.
         ''' </summary>
         Public Sub CompressFiles(archiveName As String, ParamArray fileFullNames() As String)
-            Run(Nothing, Nothing, {"a"}.Concat(Options()).Concat({Native(archiveName), "--"}).Concat(fileFullNames.Select(AddressOf Native)).ToArray())
+            Run(Nothing, Nothing, {"a"}.Concat(Options(archiveName)).Concat(fileFullNames.Select(AddressOf Native)).ToArray())
         End Sub
     End Class
 
