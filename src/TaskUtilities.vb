@@ -138,9 +138,8 @@ Public Class TaskUtilities
 
             sch = schedules(tarefaNomeCompleto)
 
-            ' This is a substring test on the hour's decimal text, so a schedule of "14" matches
-            ' hours 1, 4 and 14.
-            If Not (sch.Contains(hourOfDay)) Then
+            ' The schedule's hours are its runs of digits, so "14" matches hour 14 only.
+            If Not (Text.RegularExpressions.Regex.Split(sch, "\D+").Contains(CStr(hourOfDay))) Then
                 'Not scheduled this hour
                 Continue For
             End If

@@ -65,7 +65,7 @@ Public Class DatabaseTests
     <Fact>
     Public Sub ConnectionStringsComeFromTheAppsWebConfig()
         Dim byBd = ConnectionString.GetToBdItem()
-        Assert.Equal(World.ConnectionStringOf("syncgeneric").ToLower(), byBd(BdItem.SyncGeneric))
+        Assert.Equal(World.ConnectionStringOf("syncgeneric"), byBd(BdItem.SyncGeneric))
         Assert.Equal("", byBd(BdItem.GIAC))
         Assert.Equal("master", SQL.GetBdName(BdItem.DraMaster))
         Assert.Equal(World.SqlServer, ConnectionString.GetServerNameWithInstance(byBd(BdItem.SyncGeneric)))

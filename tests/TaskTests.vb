@@ -29,7 +29,13 @@ Public Class TaskTests
         Using iso As New Isolated(Of TaskUtilities)
             iso.Instance.ExecuteInstalledAndSchedulledTasksByName(5)
         End Using
-        Assert.Equal(World.ConnectionStringOf("syncgeneric").ToLower(), File.ReadAllText(Path.Combine(_bin, "ran.txt")).Trim())
+        Assert.False(File.Exists(Path.Combine(_bin, "ran.txt")))
+
+        File.WriteAllText("schedule.dat", "Plugin.MarkTask:3,5,15" & vbLf)
+        Using iso As New Isolated(Of TaskUtilities)
+            iso.Instance.ExecuteInstalledAndSchedulledTasksByName(5)
+        End Using
+        Assert.Equal(World.ConnectionStringOf("syncgeneric"), File.ReadAllText(Path.Combine(_bin, "ran.txt")).Trim())
     End Sub
 
     <Fact>

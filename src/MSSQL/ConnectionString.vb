@@ -84,15 +84,15 @@ Public Class ConnectionString
                         Continue For
                     End If
                     '---
-                    cnn = cnn.ToLower().Replace("cnninovaraz", "User Id=trunca; Password=<PASSWORD>;")
+                    cnn = Replace(cnn, "cnninovaraz", "User Id=trunca; Password=<PASSWORD>;", Compare:=CompareMethod.Text)
 
                     If Not result.ContainsKey(serverWithInstance) Then
                         result(serverWithInstance) = New List(Of String)
                     End If
 
-                    ' The comparison runs after lowercasing, so strings that differ only in case
-                    ' are added once.
-                    If result(serverWithInstance).Contains(cnn) Then
+                    ' The comparison ignores case, so strings that differ only in case are added
+                    ' once, as first written.
+                    If result(serverWithInstance).Contains(cnn, StringComparer.OrdinalIgnoreCase) Then
                         Continue For ' neste caso a appItem não é interessante, para fazer o backup
                     End If
 
