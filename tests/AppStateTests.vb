@@ -34,6 +34,8 @@ Public Class AppStateTests
         Assert.False(AppStateHelper.CheckIfCanRunBeforeUpdate("1.0.0.1"))
         Assert.True(AppStateHelper.CheckIfCanRunBeforeUpdate("1.0.0.2"))
         Assert.False(AppStateHelper.CheckIfCanRunBeforeUpdate("v2"))
+        AppStateHelper.BeforeUpdateRunned("2.10.0.0")
+        Assert.True(AppStateHelper.CheckIfCanRunBeforeUpdate("3.0.0.0"))
     End Sub
 
     <Fact>
@@ -50,6 +52,13 @@ Public Class AppStateTests
         ' Interval 0: only when an app has a new version.
         Assert.False(AppStateHelper.CheckIfCanMakeSQLBak(BdItem.Imagens, False))
         Assert.True(AppStateHelper.CheckIfCanMakeSQLBak(BdItem.Imagens, True))
+        ' SyncGeneric: every 3 days, with no copy on record.
+        sql.CopyDays(BdItem.SyncGeneric).DaysOfInterval = 3
+        sql.Save()
+        Dim state = XDocument.Load("appstate")
+        state.Root.Element("SQLLastBAK").Element("SyncGeneric").Remove()
+        state.Save("appstate")
+        Assert.True(AppStateHelper.CheckIfCanMakeSQLBak(BdItem.SyncGeneric, False))
 
         sql.CopyHour = (Now.Hour + 1) Mod 24
         sql.Save()
@@ -63,6 +72,15 @@ Public Class AppStateTests
         tasks.SetLastRunned("t1", New Date(2026, 3, 4, 5, 6, 7))
         Assert.Equal(New Date(2026, 3, 4, 5, 6, 7), tasks.GetLastRunned("t1"))
         Assert.True(tasks.TaskAsRunned("t1"))
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("pt-PT")
+            tasks.SetLastRunned("t2", New Date(2026, 3, 4, 5, 6, 7))
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+            Assert.Equal(New Date(2026, 3, 4, 5, 6, 7), tasks.GetLastRunned("t2"))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
         Assert.Equal("6", XDocument.Load("appstate").Root.Element("Version").Value)
     End Sub
 End Class

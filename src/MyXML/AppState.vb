@@ -113,7 +113,7 @@ Namespace MyXML
                         ' The dictionary key comes from the numeric value attribute, not the
                         ' element name. A repeated value overwrites the earlier entry. An element
                         ' text that is not a date throws, and the entries read so far are kept.
-                        LastCopy(element.@value) = element.Value
+                        LastCopy(element.@value) = Date.Parse(element.Value, Globalization.CultureInfo.InvariantCulture)
                     Next
 
                 Catch ex As Exception : Services.Log.Write(ex, "SQLLastBAK.Load()")
@@ -197,7 +197,7 @@ Namespace MyXML
                         If taskID = x.@id Then
                             ' The first Task with this id wins. If its text does not convert to a
                             ' date, the exception is caught and the sentinel is returned.
-                            Return x.Value
+                            Return Date.Parse(x.Value, Globalization.CultureInfo.InvariantCulture)
                         End If
                     Next
                 Catch ex As Exception : Services.Log.Write(ex, "LocalTasks.GetLastRunned()")

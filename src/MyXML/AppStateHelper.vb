@@ -74,16 +74,16 @@ Public Class AppStateHelper
     Public Shared Function CheckIfCanRunBeforeUpdate(version As String) As Boolean
 
         Dim AS_LOG = New AppState.Log().Load
-        ' Dots are stripped so versions compare as integers, e.g. "2.1.5" becomes 215.
-        Dim Strverscache As String = Replace(AS_LOG.BeforeUpdateVersion, ".", "")
-        Dim strvercurrent As String = Replace(version, ".", "")
+        ' Versions compare part by part, e.g. "3.0.0.0" is above "2.10.0.0".
+        Dim Strverscache As System.Version = Nothing
+        Dim strvercurrent As System.Version = Nothing
 
         ' A missing or non-numeric stored version lets the step run; a non-numeric current version
         ' blocks it.
-        If IsNumeric(Strverscache) = False Then Return True
-        If IsNumeric(strvercurrent) = False Then Return False
+        If System.Version.TryParse(AS_LOG.BeforeUpdateVersion, Strverscache) = False Then Return True
+        If System.Version.TryParse(version, strvercurrent) = False Then Return False
 
-        Return CInt(strvercurrent) > CInt(Strverscache)
+        Return strvercurrent > Strverscache
 
     End Function
 
@@ -105,8 +105,8 @@ Public Class AppStateHelper
 
         If nrDaysConfig = 0 Then Return False
 
-        ' With no recorded copy, yesterday is assumed, so an interval of 1 is due at once.
-        Dim lastDt As Date = Now.AddDays(-1)
+        ' With no recorded copy, a copy is due at once, whatever the interval.
+        Dim lastDt As Date = Date.MinValue
         If AS_SQL.LastCopy.ContainsKey(bd) Then lastDt = AS_SQL.LastCopy(bd)
 
         Dim dates As Date() = {Now, lastDt}

@@ -69,12 +69,12 @@ Namespace GalmelioMais.Core.Extensions
         End Function
 
         ''' <summary>
-        ''' Day, month name, year and time in the current culture, so that CDate and IsDate read it
-        ''' back to the same second whatever the culture's order of day and month.
+        ''' Day, month name, year and time in the invariant culture, so that CDate and IsDate read it
+        ''' back to the same second whatever the culture.
         ''' </summary>
         <Extension()>
         Public Function To_ddmmyyyyhhmmss(value As Date) As String
-            Return value.ToString("dd MMMM yyyy HH:mm:ss")
+            Return value.ToString("dd MMMM yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
         End Function
     End Module
 
