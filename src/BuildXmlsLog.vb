@@ -29,10 +29,10 @@ Public Class BuildXmlsLog
         'Do it in blocks of 1000
         Do
             'Get the files to move
-            Using dt = SQL.Q(BdItem.SyncGeneric, "select top 1000 * from Log", SQL.EmptyParam)
+            Using dt = SQL.Q(BdItem.SyncGeneric, "select top 1000 * from Log order by CreatedOn", SQL.EmptyParam)
                 toRemove = New List(Of DTO)
 
-                'Stop at the first log that is not old enough
+                'Oldest first: stop at the first log that is not old enough
                 For Each dr As DataRow In dt.Rows
                     Dim logItem As New DTO(dr)
 

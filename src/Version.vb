@@ -52,11 +52,10 @@ Public Class Version
         If Not iSQL.TableExists(tbl.Table, conStr) Then Return New TheVersion()
 
         Dim existsCreatedOn = tbl.CreatedOn <> ""
-        ' V strips the dots so versions sort as numbers: "1.10" becomes 110 and ranks above "1.9"
-        ' at 19. NULL versions rank as 0, so TOP 1 picks the highest version.
-        Dim Query = "SELECT TOP 1 CASE WHEN ({0} IS NULL) THEN 0 ELSE CAST(REPLACE({0}, '.', '') AS INT) END V, " &
+        ' Every row is read, and the highest version is picked below.
+        Dim Query = "SELECT " &
             "{0} MajorDotMinor, " &
-            "{2} CreatedOnDate FROM {1} ORDER BY V DESC"
+            "{2} CreatedOnDate FROM {1}"
 
         ' With no CreatedOn column, GETDATE() fills the CreatedOnDate slot, so the column names
         ' read below always exist.
@@ -69,15 +68,18 @@ Public Class Version
         Using dt = iSQL.Q(Query, conStr)
 #Enable Warning
             If dt.Rows.Count = 0 Then Return New TheVersion()
+            ' Versions compare part by part as numbers: "2.0" ranks above "1.10", and "1.10" above
+            ' "1.9". NULL versions rank lowest.
+            Dim row = dt.Rows.Cast(Of DataRow).OrderByDescending(Function(r) String.Join(".", r.Try("MajorDotMinor").Split("."c).Select(Function(p) p.PadLeft(10, "0"c)))).First()
 
-            Dim CreatedOn As Object = dt.Rows(0).Item("CreatedOnDate")
+            Dim CreatedOn As Object = row.Item("CreatedOnDate")
             Dim dat As String = "n\a"
             ' A NULL date leaves CreatedOn as "n\a".
             If Not CreatedOn Is DBNull.Value Then
                 dat = Extensions.Dates.To_ddmmyyyy_ZeroPadded(CDate(CreatedOn))
             End If
 
-            Dim ver As New TheVersion With {.Version = dt.Rows(0).Try("MajorDotMinor"),
+            Dim ver As New TheVersion With {.Version = row.Try("MajorDotMinor"),
                                             .CreatedOn = dat}
 
             Return ver

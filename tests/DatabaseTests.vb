@@ -99,10 +99,11 @@ Public Class DatabaseTests
         World.Database("escola", "create table D_VersaoWeb (Versao varchar(20), CreatedOn datetime)",
                        "insert into D_VersaoWeb values ('1.9', '2026-01-02 03:04:05')",
                        "insert into D_VersaoWeb values ('1.10', '2026-05-06 07:08:09')",
+                       "insert into D_VersaoWeb values ('2.0', '2026-07-08 09:10:11')",
                        "insert into D_VersaoWeb values (null, null)")
         Dim version = Services.Version.GetVersion(AppItem.Web_Principal)
-        Assert.Equal("1.10", version.Version)
-        Assert.Equal("06-05-2026", version.CreatedOn)
+        Assert.Equal("2.0", version.Version)
+        Assert.Equal("08-07-2026", version.CreatedOn)
         Assert.Equal("n\a", Services.Version.GetVersion(AppItem.WebPE).Version)
         Assert.Equal("n\a", Services.Version.GetVersion(AppItem.Instalador_Caderneta).Version)
         Assert.Equal("Ver", Services.Version.GetTableName(AppItem.Sinc_Sonae_SNCP_OLD).Version)
@@ -112,9 +113,9 @@ Public Class DatabaseTests
     Public Sub OldLogRowsMoveToDatedArchives()
         Dim old = Now.AddMonths(-3)
         World.Database("syncgeneric", "create table Log (PK_Log integer, CreatedOn datetime, Message text)")
+        World.Insert("syncgeneric", "Log", 3, Now.ToString("yyyy-MM-dd HH:mm:ss"), "new")
         World.Insert("syncgeneric", "Log", 1, old.ToString("yyyy-MM-dd HH:mm:ss"), "old one")
         World.Insert("syncgeneric", "Log", 2, old.ToString("yyyy-MM-dd HH:mm:ss"), "old two")
-        World.Insert("syncgeneric", "Log", 3, Now.ToString("yyyy-MM-dd HH:mm:ss"), "new")
         ' As in a process where nothing loaded the connection strings yet, with the app that names the database.
         World.InstallApp(AppItem.InovarProfissional, World.MainApp)
         SQL.SetConnectionString(BdItem.SyncGeneric, "")
