@@ -52,8 +52,8 @@ Public Class MyZip
             If Not extr.ArchiveFileNames.Contains(fileName) Then
                 Return
             End If
-            ' OpenWrite writes from the start of an existing file without truncating it.
-            Using f = File.OpenWrite(Path.Combine(directory, fileName))
+            ' Create empties an existing file before the entry is written.
+            Using f = File.Create(Path.Combine(directory, fileName))
                 extr.ExtractFile(fileName, f)
             End Using
         End Using

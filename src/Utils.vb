@@ -177,7 +177,7 @@ Public Class Utils
         Dim major = seg(0)
         Dim minor = seg(1).PadLeft(3, "0")
         Dim revision = seg(2).PadLeft(3, "0")
-        Dim build = seg(3)
+        Dim build = seg(3).PadLeft(3, "0")
 
         Dim ver = major & minor & revision & build
         Return CDbl(ver)

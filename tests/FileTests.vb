@@ -49,8 +49,8 @@ Public Class FileTests
         MyZip.TryExtractFile(files, oneFile, "missing.txt")
         MyZip.TryExtractFile(Path.Combine(_folder, "none.7z"), oneFile, "k.txt")
         Assert.Equal({"k.txt"}, Relative(oneFile))
-        ' The entry is written over the start of the file, which keeps its length.
-        Assert.Equal("konger text", File.ReadAllText(Path.Combine(oneFile, "k.txt")))
+        ' The entry replaces the longer file that stood there.
+        Assert.Equal("k", File.ReadAllText(Path.Combine(oneFile, "k.txt")))
 
         MyZip.CompressDirectory(Path.Combine(_folder, "none"), Path.Combine(_folder, "none.7z"))
         Assert.False(File.Exists(Path.Combine(_folder, "none.7z")))
@@ -100,8 +100,9 @@ Public Class FileTests
 
     <Fact>
     Public Sub VersionsAndNamesConvert()
-        Assert.Equal(20010050.0, Utils.GetVersion("2.1.5.0"))
+        Assert.Equal(2001005000.0, Utils.GetVersion("2.1.5.0"))
         Assert.True(Utils.GetVersion("2.10.0.0") > Utils.GetVersion("2.9.99.0"))
+        Assert.True(Utils.GetVersion("1.0.1.1") > Utils.GetVersion("1.0.0.10"))
         Assert.Equal(0.0, Utils.GetVersion("2.1"))
         Assert.Equal(0.0, Utils.GetVersion(Nothing))
         Assert.Equal("1.2.0.4", Utils.GetVersionToAssembly("1.2.x.4.5"))
