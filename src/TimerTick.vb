@@ -259,8 +259,10 @@ Public Class TimerTick
                         File.Delete(l)
                     Catch
                     End Try
-                    d = wfd.Download(iUrl, l)
-                    If d Then Exit For
+                    If wfd.Download(iUrl, l) Then
+                        d = True
+                        Exit For
+                    End If
                 Next
             Next
         End If
@@ -297,6 +299,7 @@ Public Class TimerTick
                 End Try
 
                 If wfd.Download(iUrl, pcFile) Then
+                    Exit For
                 End If
             Next
             Dim UpdateRegistered = New Update

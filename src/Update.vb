@@ -350,10 +350,10 @@ Public Class Update
         ' exists.
         If File.Exists(tmpRunner) Then
 
-            Dim proc As Diagnostics.Process = Process.Start(tmpRunner)
-            ' Waits at most 20 seconds before deleting the runner.
-            proc.WaitForExit(20000)
-            File.Delete(tmpRunner)
+            Using proc As Diagnostics.Process = Process.Start(tmpRunner)
+                ' Waits at most 20 seconds; a runner still running then is left in place.
+                If proc.WaitForExit(20000) Then File.Delete(tmpRunner)
+            End Using
 
         ElseIf File.Exists(tmpAfterUpdate) Then
 
