@@ -24,6 +24,7 @@ Class DeleteKnownTempFiles
     End Property
 
     Public Function Run() As Boolean Implements LocalTasks.ImLocalTasks.Run
+        Dim done As Boolean = True
         For Each f In ToDelete
             'Nothing to do with no directory...
             If Not Directory.Exists(f.Directory) Then Continue For
@@ -63,10 +64,10 @@ Class DeleteKnownTempFiles
                     Next
                 End If
             Catch ex As Exception
-                Return False
+                done = False
             End Try
         Next
-        Return True
+        Return done
     End Function
 
     Public Sub New()

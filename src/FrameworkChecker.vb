@@ -22,7 +22,7 @@ Public Class FrameworkChecker
             client.DownloadFile(URL, filename)
         End Using
 
-        Dim installer As New Process() With {
+        Using installer As New Process() With {
             .StartInfo = New ProcessStartInfo() With {
                 .FileName = filename,
                 .Arguments = "/passive /norestart",
@@ -31,10 +31,11 @@ Public Class FrameworkChecker
             }
         }
 
-        ' The install is passive and never restarts the machine; any reboot it needs is left for
-        ' later.
-        installer.Start()
-        installer.WaitForExit()
+            ' The install is passive and never restarts the machine; any reboot it needs is left for
+            ' later.
+            installer.Start()
+            installer.WaitForExit()
+        End Using
         ' The file is deleted only after the installer exits, because it stays in use until then.
         File.Delete(filename)
     End Sub

@@ -71,7 +71,7 @@ Friend Class HandlesManager
     Private Shared Sub CloseHandle(pid As String, handle As String)
         Dim args = $"-c {handle} -y -p {pid}"
         Using pr = HandlesManager.StartHandleProcess(args)
-            'no need to further
+            pr.WaitForExit()
         End Using
     End Sub
 

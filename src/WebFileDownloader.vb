@@ -71,7 +71,7 @@ Public Class WebFileDownloader
                         totalBytesRead += currentDataRead
 
                         'Lets play nice here
-                        If WebFileReadTranslator.ContentLength < totalBytesRead Then
+                        If WebFileReadTranslator.ContentLength >= 0 AndAlso WebFileReadTranslator.ContentLength < totalBytesRead Then
                             RaiseEvent AmountDownloadedChanged(WebFileReadTranslator.ContentLength)
                         Else
                             RaiseEvent AmountDownloadedChanged(totalBytesRead)
@@ -156,18 +156,18 @@ Public Class WebFileDownloader
             r.Timeout = 0 + 60000
 
             'Faz um teste para ver se o link existe
-            r.Method = "HEAD"
+            If TypeOf r Is System.Net.HttpWebRequest Then r.Method = "HEAD"
 
             'Necessario para algumas configuração de proxy
             r.Proxy = System.Net.WebRequest.GetSystemWebProxy()
 
-            Dim resp As System.Net.HttpWebResponse = CType(r.GetResponse, System.Net.HttpWebResponse)
+            Dim resp As System.Net.WebResponse = r.GetResponse
 
             'No memory leak here
             r.Abort()
 
             'If the server was located... Do we can reach this file now?
-            Return (resp.StatusCode = Net.HttpStatusCode.OK)
+            Return Not TypeOf resp Is System.Net.HttpWebResponse OrElse (CType(resp, System.Net.HttpWebResponse).StatusCode = Net.HttpStatusCode.OK)
 
 
         Catch ex As Exception
