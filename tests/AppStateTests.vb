@@ -1,7 +1,7 @@
 Imports Services.MyXML
 
 ''' <summary>
-''' J3: the state file appstate and its timing rules.
+''' The state file appstate and its timing rules.
 ''' </summary>
 Public Class AppStateTests
     Public Sub New()

@@ -1,7 +1,7 @@
 Imports Services.MyXML
 
 ''' <summary>
-''' J2: the settings file configs.xml, created and upgraded in steps.
+''' The settings file configs.xml, created and upgraded in steps.
 ''' </summary>
 Public Class ConfigTests
     Public Sub New()

@@ -2,7 +2,7 @@ Imports GalmelioMais.Core
 Imports Services.MSSQL
 
 ''' <summary>
-''' J10 database backups, J11 connection strings and DB versions, J16 the Log table's archive, over
+''' Database backups, connection strings and DB versions, the Log table's archive, over
 ''' the SQL Server stand-in.
 ''' </summary>
 Public Class DatabaseTests

@@ -1,7 +1,7 @@
 Imports Services.MyXML
 
 ''' <summary>
-''' J13: e-mail warnings, through the SMTP server that the e-mail database names.
+''' E-mail warnings, through the SMTP server that the e-mail database names.
 ''' </summary>
 Public Class EmailTests
     Public Sub New()

@@ -2,7 +2,7 @@ Imports System.Transactions
 Imports ChinhDo.Transactions
 
 ''' <summary>
-''' J17 archives and J18 the file and version helpers.
+''' Archives and the file and version helpers.
 ''' </summary>
 Public Class FileTests
     Private ReadOnly _folder As String

@@ -1,5 +1,5 @@
 ''' <summary>
-''' J5: the service's instance name and path in install.bat, and running it.
+''' The service's instance name and path in install.bat, and running it.
 ''' </summary>
 Public Class InstanceTests
     Private ReadOnly _folder As String

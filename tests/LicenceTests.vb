@@ -1,5 +1,5 @@
 ''' <summary>
-''' J12: licence keys, kept per version in the app's database; the licence service refuses them all.
+''' Licence keys, kept per version in the app's database; the licence service refuses them all.
 ''' </summary>
 Public Class LicenceTests
     Public Sub New()

@@ -1,5 +1,5 @@
 ''' <summary>
-''' J4: the text logs, newest entry first.
+''' The text logs, newest entry first.
 ''' </summary>
 Public Class LogTests
     Public Sub New()

@@ -1,5 +1,5 @@
 ''' <summary>
-''' J1: the schedule option lists of the GUI.
+''' The schedule option lists of the GUI.
 ''' </summary>
 Public Class ScheduleTests
     <Fact>

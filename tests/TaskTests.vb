@@ -1,7 +1,7 @@
 Imports GalmelioMais.Core
 
 ''' <summary>
-''' J14 the apps' task plug-ins, J15 URL tasks, J16 local tasks, J19 the .NET 4.8 check.
+''' The apps' task plug-ins, URL tasks, local tasks, the .NET 4.8 check.
 ''' </summary>
 Public Class TaskTests
     Private ReadOnly _bin As String = Path.Combine(World.MainApp, "bin")

@@ -1,7 +1,7 @@
 Imports Services.MyXML
 
 ''' <summary>
-''' J7 the hourly tick and J8 "update now", from the update server to the app's folder.
+''' The hourly tick and "update now", from the update server to the app's folder.
 ''' </summary>
 Public Class TickTests
     Public Sub New()

@@ -1,5 +1,5 @@
 ''' <summary>
-''' J9: installing a new version of an app from its archive.
+''' Installing a new version of an app from its archive.
 ''' </summary>
 Public Class UpdateTests
     Private ReadOnly _site As String

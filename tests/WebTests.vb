@@ -1,7 +1,7 @@
 Imports Services.MyXML
 
 ''' <summary>
-''' J6: update servers, version lists and downloads.
+''' Update servers, version lists and downloads.
 ''' </summary>
 Public Class WebTests
     Public Sub New()
