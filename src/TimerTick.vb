@@ -1,5 +1,4 @@
 Imports GalmelioMais.Core
-Imports GalmelioMais.Core.Extensions.Files
 Imports GalmelioMais.Core.Extensions.Dates
 Imports GalmelioMais.Core.Shared
 Imports Services.MyXML

@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Data.SqlClient
 Imports ChinhDo.Transactions
 Imports GalmelioUpdater.API
-Imports Nini
 Imports System.Xml.Linq
 Imports System.Linq
 Imports System.Transactions

@@ -1,11 +1,9 @@
 Imports System.Xml.Serialization
-Imports Nini.Config
 Imports Services.C.Config
 Imports Services.DTO
 Imports GalmelioMais.Core.Extensions
 Imports GalmelioMais.Core.SQL
 Imports GalmelioMais.Core.Shared
-Imports GalmelioMais.Core.API
 
 
 Namespace MSSQL

@@ -1,7 +1,6 @@
 Imports Services.MyXML
 Imports System.Security.Permissions
 Imports GalmelioMais.Core
-Imports GalmelioMais.Core.Helpers.Environemnt
 
 Namespace MyXML
 Public Class AppStateHelper

@@ -1,5 +1,4 @@
 Imports System.Xml.Linq
-Imports Helpers
 Imports GalmelioMais.Core
 Imports GalmelioMais.Core.Extensions
 

@@ -1,4 +1,3 @@
-Imports Helpers
 Imports System.Xml.Linq
 
 Namespace MyXML

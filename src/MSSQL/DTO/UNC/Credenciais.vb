@@ -1,5 +1,4 @@
 Imports System.Xml.Serialization
-Imports Nini.Config
 Imports Services.C.Config
 Imports System.IO
 Imports Services.DTO
