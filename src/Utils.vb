@@ -197,7 +197,7 @@ Public Class Utils
 
     Public Shared Function Get_URLXMLVersionsPath() As String
         Dim w As New WebFileDownloader
-        Return w.GetURLUpdaterFolder("versao64.xml")
+        Return w.GetURLUpdaterFolder(C.Config.WEB_VersionsFile)
     End Function
 
 

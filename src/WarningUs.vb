@@ -73,7 +73,7 @@ Public Class WarningUs
 
         ' The vendor copy uses NomeImpressao where the school copy uses Nome, and it lists every
         ' contact address joined with "; ".
-        Email.Send({"geral@empresa.example"}, "Galmelio +AZ - Licença", message, Nothing)
+        Email.Send({C.Config.EMAIL_Geral}, "Galmelio +AZ - Licença", message, Nothing)
 
         ' Stamped only after both sends return. If either Send throws, the warning is not recorded
         ' and a later call can send it again.

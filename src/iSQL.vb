@@ -23,7 +23,7 @@ Public Class iSQL
     Public Shared Sub X(query As String, cnn As String)
         Try
             If query.Trim <> "" AndAlso cnn.Trim <> "" Then
-                GalmelioMais.Core.SQL.X(cnn, query, 1000, {GalmelioMais.Core.SQL.EmptyParam})
+                GalmelioMais.Core.SQL.X(cnn, query, C.Config.QUERY_TIMEOUT, {GalmelioMais.Core.SQL.EmptyParam})
             End If
         Catch ex As Exception
             Log.Write(ex, "query:'{0}'".FormatWith(query))

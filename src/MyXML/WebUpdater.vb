@@ -27,7 +27,7 @@ Public Class WebUpdater
 
     Public Function Load() As WebUpdater
         Dim down As WebFileDownloader = New WebFileDownloader()
-        Return Load(down.GetURLUpdaterFolder("version.xml"))
+        Return Load(down.GetURLUpdaterFolder(C.Config.WEB_MyVersionFile))
     End Function
 
     ''' <summary>

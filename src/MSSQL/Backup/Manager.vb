@@ -124,7 +124,7 @@ Public Class Manager
 
             ' O SQLServer tem de ter acesso de escrita sobre o ficheiro
             ' CUIDADO!!! A script do backup NÃO pode estar numa usingTransaction (N_Trans)
-            SQL.X_NoTrans(bd, String.Format("BACKUP DATABASE [{0}] TO DISK = '{1}' WITH FORMAT;", bdName.Replace("]", "]]"), fileName.EscapeToSql()), 1000, New System.Data.SqlClient.SqlParameter() {SQL.EmptyParam})
+            SQL.X_NoTrans(bd, String.Format("BACKUP DATABASE [{0}] TO DISK = '{1}' WITH FORMAT;", bdName.Replace("]", "]]"), fileName.EscapeToSql()), C.Config.QUERY_TIMEOUT, New System.Data.SqlClient.SqlParameter() {SQL.EmptyParam})
 
             Dim sqlLastBAK = New MyXML.AppState.SQLLastBAK().Load()
 
@@ -174,7 +174,7 @@ Public Class Manager
 
             ' Example: "<yyyymmdd>_sales_galmelio-updater.bak" becomes "sales.bak". Underscores
             ' inside the database name are removed too.
-            Dim searchPattern = "{0}*{1}".FormatWith(yyyymmdd, "galmelio-updater.bak")
+            Dim searchPattern = "{0}*{1}".FormatWith(yyyymmdd, Utils.SUFIX_BAK_NAME)
 
             ' As strings "_" existentes no nome do ficheiro são "espaços" (não se user _ por causa do Like '%_', wwhick is whildcard
             Try
@@ -189,7 +189,7 @@ Public Class Manager
                     '---
                     Dim fileName = Path.GetFileName(sourceFilePath).Replace("_", "") ' removem-se todos os "_"
                     fileName = fileName.Replace(yyyymmdd, "")
-                    fileName = fileName.Replace("galmelio-updater.bak", ".bak")
+                    fileName = fileName.Replace(Utils.SUFIX_BAK_NAME, ".bak")
                     ' O ficheiro fica tal como é em SQL.Net
                     Try
                         ' An existing file with the same name in toFolder is overwritten. The
