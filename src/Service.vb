@@ -14,21 +14,21 @@ Public Class Service
     ''' </summary>
     Public Function PreencheFrequencia() As DataTable
 
-        Using __dt As New DataTable
-            __dt.Columns.Add("pk", GetType(Integer))
-            __dt.Columns.Add("value", GetType(String))
+        Using table As New DataTable
+            table.Columns.Add("pk", GetType(Integer))
+            table.Columns.Add("value", GetType(String))
             ' Accepting changes before and after filling leaves the returned rows with no
             ' pending changes.
-            __dt.AcceptChanges()
+            table.AcceptChanges()
 
-            __dt.Rows.Add(0, "Instalar atualizações automáticamente (Recomendado)")
-            __dt.Rows.Add(1, "Transferir atualizações sem instalar (Indique a pasta a gravar o(s) ficheiro(s))")
-            __dt.Rows.Add(2, "Apenas avisar da existência de novas atualizações (Avançado)")
-            __dt.Rows.Add(3, "Nunca procurar atualizações (Não Recomendado)")
+            table.Rows.Add(0, "Instalar atualizações automáticamente (Recomendado)")
+            table.Rows.Add(1, "Transferir atualizações sem instalar (Indique a pasta a gravar o(s) ficheiro(s))")
+            table.Rows.Add(2, "Apenas avisar da existência de novas atualizações (Avançado)")
+            table.Rows.Add(3, "Nunca procurar atualizações (Não Recomendado)")
 
-            __dt.AcceptChanges()
+            table.AcceptChanges()
 
-            Return __dt
+            Return table
         End Using
     End Function
 
@@ -37,23 +37,23 @@ Public Class Service
     ''' </summary>
     Public Function PreencheDias() As DataTable
 
-        Using __dt As New DataTable
-            __dt.Columns.Add("pk", GetType(Integer))
-            __dt.Columns.Add("value", GetType(String))
-            __dt.AcceptChanges()
+        Using table As New DataTable
+            table.Columns.Add("pk", GetType(Integer))
+            table.Columns.Add("value", GetType(String))
+            table.AcceptChanges()
 
-            __dt.Rows.Add(0, "Todas os Dias")
-            __dt.Rows.Add(1, "Todos Domingos")
-            __dt.Rows.Add(2, "Todas Segundas")
-            __dt.Rows.Add(3, "Todas Terças")
-            __dt.Rows.Add(4, "Todas Quartas")
-            __dt.Rows.Add(5, "Todas Quintas")
-            __dt.Rows.Add(6, "Todas Sextas")
-            __dt.Rows.Add(7, "Todos Sábados")
+            table.Rows.Add(0, "Todas os Dias")
+            table.Rows.Add(1, "Todos Domingos")
+            table.Rows.Add(2, "Todas Segundas")
+            table.Rows.Add(3, "Todas Terças")
+            table.Rows.Add(4, "Todas Quartas")
+            table.Rows.Add(5, "Todas Quintas")
+            table.Rows.Add(6, "Todas Sextas")
+            table.Rows.Add(7, "Todos Sábados")
 
-            __dt.AcceptChanges()
+            table.AcceptChanges()
 
-            Return __dt
+            Return table
         End Using
     End Function
 
@@ -63,18 +63,18 @@ Public Class Service
     ''' </summary>
     Public Function PreencheHoras() As DataTable
 
-        Using __dt As New DataTable
-            __dt.Columns.Add("pk", GetType(Integer))
-            __dt.Columns.Add("value", GetType(String))
-            __dt.AcceptChanges()
-            __dt.Rows.Add(-1, "Todas")
+        Using table As New DataTable
+            table.Columns.Add("pk", GetType(Integer))
+            table.Columns.Add("value", GetType(String))
+            table.AcceptChanges()
+            table.Rows.Add(-1, "Todas")
 
-            For __i = 0 To 23
-                __dt.Rows.Add(__i, __i & ":00")
+            For hourOfDay = 0 To 23
+                table.Rows.Add(hourOfDay, hourOfDay & ":00")
             Next
 
-            __dt.AcceptChanges()
-            Return __dt
+            table.AcceptChanges()
+            Return table
         End Using
     End Function
 
@@ -85,14 +85,14 @@ Public Class Service
     ''' given order by one shared manager.
     ''' </summary>
     Public Sub Backup(bds As IEnumerable(Of BdItem))
-        Dim __bm = New MSSQL.Backup.Manager
+        Dim manager = New MSSQL.Backup.Manager
 
-        For Each __bd As BdItem In bds
-            If Not MyXML.AppStateHelper.CheckIfCanMakeSQLBak(__bd, True) Then
+        For Each bd As BdItem In bds
+            If Not MyXML.AppStateHelper.CheckIfCanMakeSQLBak(bd, True) Then
                 Continue For
             End If
 
-            __bm.BackupDataBase(__bd)
+            manager.BackupDataBase(bd)
         Next
 
     End Sub

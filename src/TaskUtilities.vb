@@ -12,7 +12,7 @@ Public Class TaskUtilities
     Private Const TaskDLL As String = "GalmelioTasks.dll"
 
     Public Shared Function LoadInstalledTasks() As IEnumerable(Of Tuple(Of [Shared].AppItem, Type))
-        Dim Interfaceethod As Type = GetType([Shared].ITaskGalmelio)
+        Dim taskInterface As Type = GetType([Shared].ITaskGalmelio)
         Dim jaCarregados As New List(Of String)
 
         Dim ListaDeTaskComIAppItem As New List(Of Tuple(Of [Shared].AppItem, Type))
@@ -40,7 +40,7 @@ Public Class TaskUtilities
                         Continue For
                     End If
                     If (t.IsAbstract) Then Continue For
-                    If (Not t.Implements(Interfaceethod)) Then Continue For
+                    If (Not t.Implements(taskInterface)) Then Continue For
                     ' The first folder to yield a given full name wins, and later copies are
                     ' skipped.
                     If (jaCarregados.Contains(t.FullName)) Then Continue For
@@ -66,7 +66,7 @@ Public Class TaskUtilities
     End Function
 
     Private Function LoadInstalledTasksByName() As IEnumerable(Of Tuple(Of [Shared].AppItem, String))
-        Dim Interfaceethod As Type = GetType([Shared].ITaskGalmelio)
+        Dim taskInterface As Type = GetType([Shared].ITaskGalmelio)
         Dim jaCarregados As New List(Of String)
 
         Dim ListaDeTaskComIAppItem As New List(Of Tuple(Of [Shared].AppItem, String))
@@ -94,7 +94,7 @@ Public Class TaskUtilities
                         Continue For
                     End If
                     If (t.IsAbstract) Then Continue For
-                    If (Not t.Implements(Interfaceethod)) Then Continue For
+                    If (Not t.Implements(taskInterface)) Then Continue For
                     If (jaCarregados.Contains(t.FullName)) Then Continue For
                     If (t.FullName.Contains(".MigraParametros")) Then Continue For
 

@@ -243,7 +243,7 @@ Public Class TimerTick
     Private Sub AvisaHaNovasVersoes(downloadPath As String, data As Dictionary(Of String, List(Of String)))
         If data.Count = 0 Then Exit Sub
 
-        Dim d As Boolean = False
+        Dim downloaded As Boolean = False
 
         If downloadPath <> "" Then
             If Not Directory.Exists(downloadPath) Then Directory.CreateDirectory(downloadPath)
@@ -259,7 +259,7 @@ Public Class TimerTick
                     Catch
                     End Try
                     If wfd.Download(iUrl, l) Then
-                        d = True
+                        downloaded = True
                         Exit For
                     End If
                 Next
@@ -267,7 +267,7 @@ Public Class TimerTick
         End If
 
         Dim m As String = "Há novas versões disponíveis"
-        If d Then m &= vbCrLf & "Ficheiro(s) descarregado(s) para: '" & downloadPath & "'."
+        If downloaded Then m &= vbCrLf & "Ficheiro(s) descarregado(s) para: '" & downloadPath & "'."
 
         SendEmail(m)
     End Sub

@@ -176,10 +176,10 @@ Public Class Utils
 
         Dim major = seg(0)
         Dim minor = seg(1).PadLeft(3, "0")
-        Dim revision = seg(2).PadLeft(3, "0")
-        Dim build = seg(3).PadLeft(3, "0")
+        Dim build = seg(2).PadLeft(3, "0")
+        Dim revision = seg(3).PadLeft(3, "0")
 
-        Dim ver = major & minor & revision & build
+        Dim ver = major & minor & build & revision
         Return CDbl(ver)
     End Function
     Public Shared Function GetVersionToAssembly(version As String) As String
@@ -214,17 +214,17 @@ Public Class Utils
         ' 1073741824 is 1024^3, and sizes from there up are divided by it and labelled GB.
         ' Example: 2621440 bytes is 2560 KB, so it shows as 2.50 MB, with separators set by the
         ' culture because of "N".
-        Dim TERABYTE As Double = 1073741824
+        Dim GIGABYTE As Double = 1073741824
 
         Try
             If size < KILOBYTE Then
                 tamanho = size.ToString("D") & " bytes"
             ElseIf size < MEGABYTE Then
                 tamanho = (size / KILOBYTE).ToString("N") & " KB"
-            ElseIf size < TERABYTE Then
+            ElseIf size < GIGABYTE Then
                 tamanho = (size / MEGABYTE).ToString("N") & " MB"
             Else
-                tamanho = (size / TERABYTE).ToString("N") & " GB"
+                tamanho = (size / GIGABYTE).ToString("N") & " GB"
             End If
         Catch ex As Exception
             tamanho = size.ToString()

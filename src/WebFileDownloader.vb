@@ -30,26 +30,26 @@ Public Class WebFileDownloader
             Using localfile As New System.IO.FileStream(path, IO.FileMode.Create, IO.FileAccess.Write)
 
                 'Estabelece a requisicao de download
-                Dim Translator As System.Net.WebRequest = System.Net.WebRequest.Create(iurl)
+                Dim request As System.Net.WebRequest = System.Net.WebRequest.Create(iurl)
 
                 'Importante para reconhecer os protocolos: HTTP (pede password e user), FILE, FTP
-                Translator.UseDefaultCredentials = True
+                request.UseDefaultCredentials = True
 
                 'You may need to employ logic to conditionally set the proxy
                 'if it's in use
-                Translator.Proxy = System.Net.WebRequest.GetSystemWebProxy()
+                request.Proxy = System.Net.WebRequest.GetSystemWebProxy()
 
                 'O timeout é muito importante, impede que servidores parados fique tentando fazer O download por encrenca
-                Translator.Timeout = 900000
+                request.Timeout = 900000
 
                 'Executa a request, e usa o resultado pra ir acumulando
-                Dim WebFileReadTranslator As System.Net.WebResponse = Translator.GetResponse
+                Dim response As System.Net.WebResponse = request.GetResponse
 
                 'Processa o resultado da requisicao e envia o evento com o tamanho da requisicao\arquivo
-                RaiseEvent SizeObtained(WebFileReadTranslator.ContentLength)
+                RaiseEvent SizeObtained(response.ContentLength)
 
                 'Estabelece um Stream entre os dois endpoints de escrita
-                Using responseStream As IO.Stream = WebFileReadTranslator.GetResponseStream
+                Using responseStream As IO.Stream = response.GetResponseStream
 
                     'Cria um buffer temporario de 4k
                     Dim bufferSize As Integer = 4096
@@ -71,8 +71,8 @@ Public Class WebFileDownloader
                         totalBytesRead += currentDataRead
 
                         'Lets play nice here
-                        If WebFileReadTranslator.ContentLength >= 0 AndAlso WebFileReadTranslator.ContentLength < totalBytesRead Then
-                            RaiseEvent AmountDownloadedChanged(WebFileReadTranslator.ContentLength)
+                        If response.ContentLength >= 0 AndAlso response.ContentLength < totalBytesRead Then
+                            RaiseEvent AmountDownloadedChanged(response.ContentLength)
                         Else
                             RaiseEvent AmountDownloadedChanged(totalBytesRead)
                         End If
@@ -80,7 +80,7 @@ Public Class WebFileDownloader
                     Loop While currentDataRead <> 0
 
                     'Finaliza a request
-                    Translator.Abort()
+                    request.Abort()
 
                 End Using 'Fecha o stream de dados
             End Using 'Salva o arquivo no disco

@@ -18,24 +18,24 @@ Public Class Utils
     Friend Shared Function GetNameToBakFiles(ByVal db As String) As String
         ' The name depends only on the date and db, so calls on the same day for the same db
         ' produce the same file name.
-        Dim perfix As String = Dates.To_yyyymmdd_ZeroPadded(Now)
-        Return GetNameToBakFiles(perfix, db)
+        Dim prefix As String = Dates.To_yyyymmdd_ZeroPadded(Now)
+        Return GetNameToBakFiles(prefix, db)
     End Function
     Friend Shared Function GetNameToBakFilesIfCannotWriteOnSQLServer(ByVal db As String) As String
         'Neste caso, já existe um ficheiro criado por outro utlizador e temos de alterar o nome, para poder continuar o processo.
-        Dim perfix As String = Now.Day 'Não há nada que indique qual é o utilizador actual. 
-        Return GetNameToBakFiles(perfix, db)
+        Dim prefix As String = Now.Day 'Não há nada que indique qual é o utilizador actual. 
+        Return GetNameToBakFiles(prefix, db)
     End Function
 
-    Private Shared Function GetNameToBakFiles(ByVal perfix As String, ByVal db As String) As String
+    Private Shared Function GetNameToBakFiles(ByVal prefix As String, ByVal db As String) As String
         Dim format As String = "{0}_{1}_{2}"
         ' Only spaces are removed from db. Any other character passes into the file name
         ' unchanged.
-        Return format.FormatWith(perfix, db.Replace(" ", ""), SUFIX_BAK_NAME)
+        Return format.FormatWith(prefix, db.Replace(" ", ""), SUFIX_BAK_NAME)
     End Function
 
-    Friend Shared Function GetServerName(ByVal cnnstr As BdItem) As String
-        Dim str As String = GetConnectionString(cnnstr)
+    Friend Shared Function GetServerName(ByVal bd As BdItem) As String
+        Dim str As String = GetConnectionString(bd)
         Return GetServerName(str)
     End Function
     ''' <summary>

@@ -74,15 +74,15 @@ Public Class AppStateHelper
 
         Dim AS_LOG = New AppState.Log().Load
         ' Versions compare part by part, e.g. "3.0.0.0" is above "2.10.0.0".
-        Dim Strverscache As System.Version = Nothing
-        Dim strvercurrent As System.Version = Nothing
+        Dim storedVersion As System.Version = Nothing
+        Dim currentVersion As System.Version = Nothing
 
         ' A missing or non-numeric stored version lets the step run; a non-numeric current version
         ' blocks it.
-        If System.Version.TryParse(AS_LOG.BeforeUpdateVersion, Strverscache) = False Then Return True
-        If System.Version.TryParse(version, strvercurrent) = False Then Return False
+        If System.Version.TryParse(AS_LOG.BeforeUpdateVersion, storedVersion) = False Then Return True
+        If System.Version.TryParse(version, currentVersion) = False Then Return False
 
-        Return strvercurrent > Strverscache
+        Return currentVersion > storedVersion
 
     End Function
 

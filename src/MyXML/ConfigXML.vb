@@ -218,17 +218,17 @@ Class Config_v01_1
         Dim sql = root(NodeName)
 
 
-        Dim nodeInsettedSub = doc.CreateElement("Domain")
-        nodeInsettedSub.InnerText = ""
-        sql.AppendChild(nodeInsettedSub)
+        Dim nodeInsertedSub = doc.CreateElement("Domain")
+        nodeInsertedSub.InnerText = ""
+        sql.AppendChild(nodeInsertedSub)
 
-        nodeInsettedSub = doc.CreateElement("User")
-        nodeInsettedSub.InnerText = ""
-        sql.AppendChild(nodeInsettedSub)
+        nodeInsertedSub = doc.CreateElement("User")
+        nodeInsertedSub.InnerText = ""
+        sql.AppendChild(nodeInsertedSub)
 
-        nodeInsettedSub = doc.CreateElement("Pass")
-        nodeInsettedSub.InnerText = ""
-        sql.AppendChild(nodeInsettedSub)
+        nodeInsertedSub = doc.CreateElement("Pass")
+        nodeInsertedSub.InnerText = ""
+        sql.AppendChild(nodeInsertedSub)
     End Sub
 
 End Class
