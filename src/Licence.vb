@@ -194,7 +194,7 @@ Public Class Licence
 
         ' Warns from 15 days before the end date through the end date itself. For example, 10
         ' days left warns, while 16 days left or -1 (already past) does not.
-        Dim __showw = days >= 0 AndAlso days <= C.Config.MinDaysToStartWarningEndLicence
+        Dim __showw = days >= 0 AndAlso days <= 15
 
         If __showw Then
             Dim w As New WarningUs()
