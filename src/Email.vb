@@ -139,7 +139,7 @@ where isnull(SMTP, '') <> ''")
         Email.SMTP_Port = dataServer.Rows(0).Try("IV", 0)
         ' Only the value 1 turns SSL on, and a missing value counts as 1. For example,
         ' AutenticacaoMail = 0 turns SSL off.
-        Email.SMTP_SSL = If(dataServer.Rows(0).Try("V", 1) = 1, True, False)
+        Email.SMTP_SSL = dataServer.Rows(0).Try("V", 1) = 1
 
     End Sub
 

@@ -32,8 +32,7 @@ Public Class Instance
         Try
             ' If the file is missing or too short, the bare prefix is returned.
             Dim value As String = Instance.FileText(8)
-            Dim line2 As String = Replace(value, "set svcName=", "")
-            Return Replace(line2, """", "")
+            Return Replace(Replace(value, "set svcName=", ""), """", "")
         Catch ex As Exception
             Log.Write(ex, "Instance.Name")
             Return Instance.SERVICE_NAME_PREFIX
@@ -151,8 +150,7 @@ Public Class Instance
     Public Shared Function Path() As String
         Try
             Dim value As String = Instance.FileText(9)
-            Dim line2 As String = Replace(value, "set svcFullPath=", "")
-            Return Replace(line2, """", "")
+            Return Replace(Replace(value, "set svcFullPath=", ""), """", "")
         Catch ex As Exception
             Log.Write(ex, "Instance.Path")
             ' If the file cannot be read, the service exe in the app folder is used.

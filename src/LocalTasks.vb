@@ -8,9 +8,7 @@ Public Class LocalTasks
 
         Dim list As New List(Of ImLocalTasks)
         For Each taskType In t
-            Dim tmpObject As Object = Activator.CreateInstance(taskType)
-            Dim p As ImLocalTasks = TryCast(tmpObject, ImLocalTasks)
-            list.Add(p)
+            list.Add(Activator.CreateInstance(taskType))
         Next
 
         Dim ctrl As New MyXML.AppState.LocalTasks

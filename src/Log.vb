@@ -21,8 +21,7 @@ Public Class Log
         Try
             If Not ex.Data Is Nothing Then
 
-                For Each t In ex.Data
-                    Dim tc As DictionaryEntry = t
+                For Each tc As DictionaryEntry In ex.Data
                     e &= vbCrLf & String.Format(" Key: '{0}' Value: '{1}'", tc.Key.ToString, tc.Value.ToString)
                 Next
             End If

@@ -48,8 +48,7 @@ Public Class TimerTick
         For Each dbToBackup As BdItem In [Enum].GetValues(GetType(BdItem))
             If Not sqlConfig.CopyDays.ContainsKey(dbToBackup) Then Continue For
 
-            Dim CanMakeSQLBak = AppStateHelper.CheckIfCanMakeSQLBak(dbToBackup, False)
-            If Not CanMakeSQLBak Then Continue For
+            If Not AppStateHelper.CheckIfCanMakeSQLBak(dbToBackup, False) Then Continue For
 
             sqlManager.BackupDataBase(dbToBackup)
             sqlManager.MoveBakFiles(DateAndTime.Now, backupPath)
@@ -287,9 +286,7 @@ Public Class TimerTick
             Dim pcFile = ""
             If Not Directory.Exists(tmp) Then Directory.CreateDirectory(tmp)
             For Each iUrl In item.Value.Where(Function(x) x <> "")
-                Dim fn = iUrl.Split("/")
-                Dim tryF = fn.Last
-                pcFile = tmp & tryF
+                pcFile = tmp & iUrl.Split("/").Last
 
                 Try
                     File.Delete(pcFile)

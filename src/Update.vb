@@ -74,8 +74,6 @@ Public Class Update
 
             Dim timeout As TimeSpan = System.TimeSpan.FromMinutes(New MyXML.Config.Configs().IoTxTimeoutMinutes)
 
-            Dim scopeOption = TransactionScopeOption.Required
-
             SetTrace("handle release")
 
             HandlesManager.Release(appPath.AppPath)
@@ -83,7 +81,7 @@ Public Class Update
             ' Only work inside this scope is undone if Complete is not reached; TxFileManager
             ' enlists in the ambient transaction, so deletions made through pFileMngr are rolled
             ' back on failure.
-            Using scope = (New TransactionScope(scopeOption, timeout))
+            Using scope = New TransactionScope(TransactionScopeOption.Required, timeout)
 
                 SetTrace("extract manifest.update for new version")
                 ' Extracted before ReleaseAppFiles, which reads AppManifest.Get to decide which
@@ -247,10 +245,8 @@ Public Class Update
         'se não apagar a pasta de temporários clonada para todo o lado, naõ copia
         Dim tempFolder As String = Path.Combine(appFolder, "Temp")
         ' The Temp folder is deleted outright, not only left out of the backup.
-        Dim tempDeleteOption As FileIO.DeleteDirectoryOption = FileIO.DeleteDirectoryOption.DeleteAllContents
-
         If Directory.Exists(tempFolder) Then
-            My.Computer.FileSystem.DeleteDirectory(tempFolder, tempDeleteOption)
+            My.Computer.FileSystem.DeleteDirectory(tempFolder, FileIO.DeleteDirectoryOption.DeleteAllContents)
         End If
 
         My.Computer.FileSystem.CopyDirectory(appFolder, tmpFolder, True)

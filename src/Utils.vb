@@ -351,13 +351,11 @@ Public Class Utils
         Dim info = FileVersionInfo.GetVersionInfo(path)
         ' FilePrivatePart is stored as Revision. A missing updater executable gives all-zero
         ' fields instead.
-        Dim ver As New InfoVersion With {
+        Return New InfoVersion With {
             .Major = info.FileMajorPart,
             .Minor = info.FileMinorPart,
             .Build = info.FileBuildPart,
             .Revision = info.FilePrivatePart}
-
-        Return ver
     End Function
 
 

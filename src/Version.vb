@@ -79,10 +79,8 @@ Public Class Version
                 dat = Extensions.Dates.To_ddmmyyyy_ZeroPadded(CDate(CreatedOn))
             End If
 
-            Dim ver As New TheVersion With {.Version = row.Try("MajorDotMinor"),
-                                            .CreatedOn = dat}
-
-            Return ver
+            Return New TheVersion With {.Version = row.Try("MajorDotMinor"),
+                                        .CreatedOn = dat}
         End Using
     End Function
 

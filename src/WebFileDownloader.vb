@@ -153,7 +153,7 @@ Public Class WebFileDownloader
             Dim r As System.Net.WebRequest = System.Net.WebRequest.Create(New Uri(iurl))
 
             'Timeout bigger than what AWS need to wake up the server
-            r.Timeout = 0 + 60000
+            r.Timeout = 60000
 
             'Faz um teste para ver se o link existe
             If TypeOf r Is System.Net.HttpWebRequest Then r.Method = "HEAD"

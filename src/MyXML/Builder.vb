@@ -22,8 +22,7 @@ Namespace MyXML
 
             For Each cls In classes
                 ' Each step type needs a parameterless constructor.
-                Dim obj = Activator.CreateInstance(cls)
-                Dim x = TryCast(obj, IUpdate)
+                Dim x As IUpdate = Activator.CreateInstance(cls)
                 If x.File() <> file Then Continue For
                 list.Add(x)
             Next

@@ -398,8 +398,7 @@ Public Class Config
         ' Only entries whose value attribute already exists in the file are written. Other
         ' dictionary entries are skipped and no element is added.
         For Each item In CopyDays
-          Dim copyElement = item
-          Dim element = copy.Descendants().FirstOrDefault(Function(x) x.@value = copyElement.Key)
+          Dim element = copy.Descendants().FirstOrDefault(Function(x) x.@value = item.Key)
           If element Is Nothing Then Continue For
           element.Value = item.Value.DaysOfInterval
         Next
